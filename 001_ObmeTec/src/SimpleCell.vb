@@ -189,6 +189,13 @@ Partial Public Class SimpleCell
             lclisSelected = value
         End Set
     End Property
+    Public Overridable ReadOnly Property [Equals](ByVal Other As iCell) As Boolean Implements iCell.Equals
+        Get
+            ' The same place in the same grid with the same text.
+            Return Other IsNot Nothing AndAlso Parent Is Other.Parent AndAlso Row = Other.Row AndAlso _
+                   Column = Other.Column AndAlso CellValue = Other.CellValue
+        End Get
+    End Property
     Public ReadOnly Property isVisible As Boolean Implements iCell.isVisible
         Get
             ' Parent must be set first; with no parent this throws NullReferenceException.

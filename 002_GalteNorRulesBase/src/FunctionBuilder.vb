@@ -126,6 +126,10 @@ Public Class FunctionBuilder
     ''' </summary>
     Private FList As New ArrayList
 
+    Public Sub New()
+        CreateFnList()
+    End Sub
+
     ''' <summary>
     ''' Maps a typed name or operator to its enum. The comparison is an exact string match against
     ''' every name and synonym, and an unmatched name gives unknown rather than an error.
@@ -157,7 +161,7 @@ Public Class FunctionBuilder
         Dim i As Integer
         For i = 0 To FList.Count - 1
             Dim msrec As FunctionBuilderRecord = CType(FList.Item(i), FunctionBuilderRecord)
-            If msrec.fnEnum = FnNum Then Return CType(msrec.FnNames(0), FunctionBuilderRecord)
+            If msrec.fnEnum = FnNum Then Return msrec
         Next
         Return Nothing
     End Function

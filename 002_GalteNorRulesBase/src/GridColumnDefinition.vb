@@ -173,7 +173,7 @@ Public Class DefaultRuleFunctionParameterInfo
     ''' An index outside 0 to Parameters.Length - 1 raises IndexOutOfRangeException from the array
     ''' access.
     ''' </summary>
-    Public ReadOnly Property Item(ByVal index As Integer) As Object
+    Default Public ReadOnly Property Item(ByVal index As Integer) As Object Implements IRuleFunctionParameterInfo.Item
         Get
             Return paramList(index)
         End Get

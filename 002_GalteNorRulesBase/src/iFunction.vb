@@ -18,4 +18,5 @@ End Interface
 
 Public Interface IRuleFunctionParameterInfo
     ReadOnly Property Parameters() As Object()
+    Default ReadOnly Property Item(ByVal index As Integer) As Object
 End Interface

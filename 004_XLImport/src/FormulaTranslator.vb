@@ -116,7 +116,7 @@ Public Class FormulaTranslator
 
         ' When isXLError accepts the text, it is returned as a string with spaces removed, before
         ' any pattern is tried.
-        If isXLError(T.toString) Then Return T.toString.Replace(" ", "")
+        If CommonFns.isXLError(T.toString) Then Return T.toString.Replace(" ", "")
 
         Dim retVal As Object = Nothing
         If T.isItem Then
@@ -386,7 +386,7 @@ Public Class FormulaTranslator
             Return True
         ElseIf str.ToLower = "false" Then 'Boolean
             Return False
-        ElseIf isXLError(str) Then
+        ElseIf CommonFns.isXLError(str) Then
             Return str
         Else
             Dim xlr As XLCellRef = ConvertCellAddress(Obj)
@@ -484,7 +484,7 @@ Public Class FormulaTranslator
                         ' -1 marks a missing part: "A" gives Row -1 and "5" gives Column -1.
                         l.StartAddress.Column = -1
                     ElseIf isValidColumn(col) Then
-                        l.StartAddress.Column = sharedCvtColtoNum(col)
+                        l.StartAddress.Column = CommonFns.sharedCvtColtoNum(col)
                     End If
                     l.StartAddress.RelativeRow = False
                     If row = "" Then

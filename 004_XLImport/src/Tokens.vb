@@ -78,7 +78,7 @@ Public Class Token : Implements iToken
     ''' The repeat pattern is ignored for a single token, so this gives the same result as
     ''' patternMatch(Pattern).
     ''' </summary>
-    Private ReadOnly Property [patternMatch](ByVal Pattern As iToken, ByVal RepeatPattern As iToken) As Boolean Implements iToken.Item
+    Public ReadOnly Property [patternMatch](ByVal Pattern As iToken, ByVal RepeatPattern As iToken) As Boolean Implements iToken.patternMatch
         Get
             Return Me.patternMatch(Pattern)
         End Get
@@ -104,13 +104,13 @@ Public Class Token : Implements iToken
         End Get
     End Property
 
-    Public ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal RepeatPattern As iToken, ByVal Variable As Token) As System.Collections.ArrayList
+    Public ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal RepeatPattern As iToken, ByVal Variable As Token) As System.Collections.ArrayList Implements iToken.getVariable
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal Variable As Token) As System.Collections.ArrayList
+    Public ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal Variable As Token) As System.Collections.ArrayList Implements iToken.getVariable
         Get
             Return Nothing
         End Get
@@ -390,7 +390,7 @@ Public Class TokenArray : Implements iToken
     ''' ItemPtr counts pattern positions and MatchPtr counts input elements used up. A span that is
     ''' an array uses up as many inputs as it holds. Empty input matches at once.
     ''' </summary>
-    Private ReadOnly Property [patternMatch](ByVal Pattern As iToken, ByVal RepeatPattern As iToken) As Boolean Implements iToken.Item
+    Public ReadOnly Property [patternMatch](ByVal Pattern As iToken, ByVal RepeatPattern As iToken) As Boolean Implements iToken.patternMatch
         Get
             If Pattern.isArray Then
                 Dim Pt As TokenArray = Pattern.Clone
@@ -419,7 +419,7 @@ Public Class TokenArray : Implements iToken
         End Get
     End Property
 
-    Private ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal RepeatPattern As iToken, ByVal VarName As Token) As System.Collections.ArrayList
+    Public ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal RepeatPattern As iToken, ByVal VarName As Token) As System.Collections.ArrayList Implements iToken.getVariable
         Get
             Dim Ret As New System.Collections.ArrayList
             If Pattern.isArray Then
@@ -451,7 +451,7 @@ Public Class TokenArray : Implements iToken
     ''' Collects the match for each pattern position equal to VarName. A position with no match adds
     ''' Nothing.
     ''' </summary>
-    Private ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal VarName As Token) As System.Collections.ArrayList
+    Public ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal VarName As Token) As System.Collections.ArrayList Implements iToken.getVariable
         Get
             Dim Ret As New System.Collections.ArrayList
             If Pattern.isArray Then

@@ -218,9 +218,9 @@ Public Class XLCellRef
                 If Parent IsNot Nothing AndAlso TypeOf (Parent) Is XLCell Then
                     Dim Cell As XLCell = Parent
                     If isCell Then
-                        AddStr += StartAddress.Item(Cell)
+                        AddStr += StartAddress.AddressA1(Cell)
                     Else
-                        AddStr += StartAddress.Item(Cell) & ":" & EndAddress.Item(Cell)
+                        AddStr += StartAddress.AddressA1(Cell) & ":" & EndAddress.AddressA1(Cell)
                     End If
                 Else
                     If isCell Then
@@ -260,9 +260,9 @@ Public Class XLCellRef
                 If Parent IsNot Nothing AndAlso TypeOf (Parent) Is XLCell Then
                     Dim Cell As XLCell = Parent
                     If isCell Then
-                        AddStr += StartAddress.Item(Cell)
+                        AddStr += StartAddress.AddressA1(Cell)
                     Else
-                        AddStr += StartAddress.Item(Cell) & ":" & EndAddress.Item(Cell)
+                        AddStr += StartAddress.AddressA1(Cell) & ":" & EndAddress.AddressA1(Cell)
                     End If
                 Else
                     If isCell Then

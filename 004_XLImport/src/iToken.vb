@@ -11,6 +11,8 @@ Public Interface iToken
     ''' </summary>
     Default ReadOnly Property patternMatch(ByVal Pattern As iToken, ByVal RepeatPattern As iToken) As Boolean
     ReadOnly Property PartialMatch(ByVal Pattern As iToken) As Boolean
+    ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal RepeatPattern As iToken, ByVal Variable As Token) As System.Collections.ArrayList
+    ReadOnly Property getVariable(ByVal Pattern As iToken, ByVal Variable As Token) As System.Collections.ArrayList
     ReadOnly Property PartialMatch(ByVal Pattern As iToken, ByVal RepeatPattern As iToken) As Boolean
 
     ReadOnly Property Contains(ByVal Obj As iToken) As Boolean
