@@ -33,4 +33,40 @@ Public Class GridTests
             Assert.False(G.HandleKeyDown(Keys.A, False, False, False))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub OutlinesARangeOnItsCells()
+        Dim G As GBGrid2 = MakeGrid()
+        G.TitleText = "Sheet"
+        Using Host As New Bitmap(300, 200), HG As Graphics = Graphics.FromImage(Host)
+            Dim BM As Bitmap = G.toBitMap(HG)
+            Dim Where As Rectangle = G.toRectangle(2, 1, 3, 1)
+            Assert.Equal(G.GetRectangleForCell(2, 1, True).Location, Where.Location)
+            Using BG As Graphics = Graphics.FromImage(BM)
+                G.DrawRectangle_Range(2, 1, 3, 1, Pens.Red, BG)
+            End Using
+            Assert.Equal(Color.Red.ToArgb, BM.GetPixel(Where.Left, Where.Top).ToArgb)
+            Assert.Equal(Color.Red.ToArgb, BM.GetPixel(Where.Right, Where.Bottom).ToArgb)
+            ' The click row and column come back from the same place.
+            Assert.Same(G.Cell(2, 1), G.GetCellAt(New Point(Where.Left + 5, Where.Top + 5)))
+            ' Above the cells, in the title, nothing is hit.
+            Assert.Null(G.GetCellAt(New Point(Where.Left + 5, 2)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PagesAndZoomsByKey()
+        Dim G As GBGrid2 = MakeGrid()
+        Dim Top As Integer = G.GetRectangleForCell(1, 1, True).Top
+        G.HandleKeyDown(Keys.Next, False, False, False)
+        ' A page down moves row 1 above the visible rows.
+        Assert.True(G.GetRectangleForCell(1, 1, True).Top < 0)
+        Assert.False(G.isVisibleCell(1, 1))
+        G.HandleKeyDown(Keys.End, True, False, False)
+        Assert.True(G.isVisibleCell(49, 19))
+        G.HandleKeyDown(Keys.Home, True, False, False)
+        Assert.Equal(Top, G.GetRectangleForCell(1, 1, True).Top)
+        G.HandleKeyDown(Keys.Up, True, False, False)
+        Assert.Equal(105, G.GetRectangleForCell(1, 1, True).Width)
+    End Sub
 End Class

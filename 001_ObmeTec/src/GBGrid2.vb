@@ -722,9 +722,9 @@ Partial Public Class GBGrid2
 
     Sub DrawRectangle_Range(ByVal StartRow As Integer, ByVal StartCol As Integer, ByVal EndRow As Integer, ByVal EndCol As Integer, ByVal DPen As Pen, ByVal G As Graphics)
         Dim W As Integer, H As Integer
-        Dim C As Integer = CalculateWidth(lclTopColumn, StartCol) + CalculateWidth(0, lclHeaderColumns - 1)
+        Dim C As Integer = CalculateWidth(lclTopColumn, StartCol - 1) + CalculateWidth(0, lclHeaderColumns - 1)
         W = CalculateWidth(StartCol, EndCol)
-        Dim R As Integer = CalculateHeight(lclTopRow, StartRow) + lclTitleCell.Height + CalculateHeight(0, lclHeaderRows - 1)
+        Dim R As Integer = CalculateHeight(lclTopRow, StartRow - 1) + lclTitleCell.Height + CalculateHeight(0, lclHeaderRows - 1)
         H = CalculateHeight(StartRow, EndRow)
         ' Nothing is drawn when either offset is zero.
         If C > 0 And R > 0 Then

@@ -200,7 +200,7 @@ Public Class XLCellRef
 
     ''' <summary>
     ''' The sheet name is quoted only when IndexOf finds a space past position 0. When Parent is an
-    ''' XLCell, addresses are rendered through Item(Cell), relative to that cell.
+    ''' XLCell, addresses are rendered through AddressA1(Cell), relative to that cell.
     ''' </summary>
     Public ReadOnly Property AddressStringA1() As String
         Get

@@ -67,13 +67,13 @@ Public Class Workbook
             X.WriteStartDocument()
             X.WriteProcessingInstruction("mso-application", "progid=""Excel.Sheet""")
             NewLine(X, 0)
-            X.WriteStartElement("Workbook", SS)
+            X.WriteStartElement("", "Workbook", SS)
             X.WriteAttributeString("xmlns", "o", Nothing, "urn:schemas-microsoft-com:office:office")
             X.WriteAttributeString("xmlns", "x", Nothing, "urn:schemas-microsoft-com:office:excel")
             X.WriteAttributeString("xmlns", "ss", Nothing, SS)
 
             NewLine(X, 1)
-            X.WriteStartElement("DocumentProperties", "urn:schemas-microsoft-com:office:office")
+            X.WriteStartElement("", "DocumentProperties", "urn:schemas-microsoft-com:office:office")
             With lclBook.Properties
                 WriteProperty(X, "Author", .Author)
                 WriteProperty(X, "LastAuthor", .LastModifiedBy)
@@ -86,15 +86,15 @@ Public Class Workbook
             WriteNames(X, lclBook.DefinedNames, 1)
             For Each WS As Worksheet In lclSheets
                 NewLine(X, 1)
-                X.WriteStartElement("Worksheet", SS)
-                X.WriteAttributeString("Name", SS, WS.Name)
+                X.WriteStartElement("", "Worksheet", SS)
+                X.WriteAttributeString("ss", "Name", SS, WS.Name)
                 WriteNames(X, WS.XLSheet.DefinedNames, 2)
                 NewLine(X, 2)
-                X.WriteStartElement("Table", SS)
+                X.WriteStartElement("", "Table", SS)
                 For Each XRow As IXLRow In WS.XLSheet.RowsUsed()
                     NewLine(X, 3)
-                    X.WriteStartElement("Row", SS)
-                    X.WriteAttributeString("Index", SS, XRow.RowNumber.ToString)
+                    X.WriteStartElement("", "Row", SS)
+                    X.WriteAttributeString("ss", "Index", SS, XRow.RowNumber.ToString)
                     For Each C As IXLCell In XRow.CellsUsed()
                         If C.HasFormula OrElse Not C.IsEmpty Then WriteCell(X, C)
                     Next
@@ -119,20 +119,22 @@ Public Class Workbook
     Private Shared Sub WriteProperty(ByVal X As XmlWriter, ByVal Name As String, ByVal Value As String)
         If String.IsNullOrEmpty(Value) Then Return
         NewLine(X, 2)
-        X.WriteElementString(Name, "urn:schemas-microsoft-com:office:office", Value)
+        X.WriteStartElement("", Name, "urn:schemas-microsoft-com:office:office")
+        X.WriteString(Value)
+        X.WriteEndElement()
     End Sub
 
     Private Shared Sub WriteNames(ByVal X As XmlWriter, ByVal Names As IXLDefinedNames, ByVal Depth As Integer)
         Const SS As String = "urn:schemas-microsoft-com:office:spreadsheet"
         If Not Names.Any Then Return
         NewLine(X, Depth)
-        X.WriteStartElement("Names", SS)
+        X.WriteStartElement("", "Names", SS)
         For Each N As IXLDefinedName In Names
             NewLine(X, Depth + 1)
-            X.WriteStartElement("NamedRange", SS)
-            X.WriteAttributeString("Name", SS, N.Name)
-            X.WriteAttributeString("RefersTo", SS, RefersToR1C1(N))
-            If Not N.Visible Then X.WriteAttributeString("Hidden", SS, "1")
+            X.WriteStartElement("", "NamedRange", SS)
+            X.WriteAttributeString("ss", "Name", SS, N.Name)
+            X.WriteAttributeString("ss", "RefersTo", SS, RefersToR1C1(N))
+            If Not N.Visible Then X.WriteAttributeString("ss", "Hidden", SS, "1")
             X.WriteEndElement()
         Next
         NewLine(X, Depth)
@@ -159,9 +161,9 @@ Public Class Workbook
     Private Shared Sub WriteCell(ByVal X As XmlWriter, ByVal C As IXLCell)
         Const SS As String = "urn:schemas-microsoft-com:office:spreadsheet"
         NewLine(X, 4)
-        X.WriteStartElement("Cell", SS)
-        X.WriteAttributeString("Index", SS, C.Address.ColumnNumber.ToString)
-        If C.HasFormula Then X.WriteAttributeString("Formula", SS, "=" & C.FormulaR1C1)
+        X.WriteStartElement("", "Cell", SS)
+        X.WriteAttributeString("ss", "Index", SS, C.Address.ColumnNumber.ToString)
+        If C.HasFormula Then X.WriteAttributeString("ss", "Formula", SS, "=" & C.FormulaR1C1)
         Dim V As Object = Range.CellValue(C)
         Dim DataType As String, Text As String
         If TypeOf V Is Double Then
@@ -175,8 +177,8 @@ Public Class Workbook
         Else
             DataType = "String" : Text = If(V Is Nothing, "", V.ToString)
         End If
-        X.WriteStartElement("Data", SS)
-        X.WriteAttributeString("Type", SS, DataType)
+        X.WriteStartElement("", "Data", SS)
+        X.WriteAttributeString("ss", "Type", SS, DataType)
         X.WriteString(Text)
         X.WriteEndElement()
         X.WriteEndElement()

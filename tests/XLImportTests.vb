@@ -1,0 +1,78 @@
+Imports XLImport
+Imports Xunit
+
+Public Class XLImportTests
+    Friend Shared Function LoadData(ByVal Name As String) As XLFile
+        Dim F As New XLFile With {.ErrorFile = IO.Path.Combine(IO.Path.GetTempPath, "SSATestErrors.log")}
+        Dim P As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", Name)
+        F.Load(P, P.Replace(".xml", ".xlsx"))
+        Return F
+    End Function
+
+    Private Function Refs(ByVal A As ArrayList) As String()
+        Return A.ToArray.Select(Function(O) If(TypeOf O Is XLCell, CType(O, XLCell).toCellRef.AddressStringA1, CType(O, XLCellRef).AddressStringA1)).ToArray
+    End Function
+
+    <Fact>
+    Public Sub LoadsSheetsFormulasNamesAndChangeLog()
+        Dim F As XLFile = LoadData("Budget.xml")
+        Assert.False(F.hadErrors)
+        ' The SSALog sheet is read as the change log, not as a sheet.
+        Assert.Equal({"Sheet1", "Data", "Notes"}, Enumerable.Range(0, F.SheetCount).Select(Function(I) F.Sheet(I).SheetName).ToArray)
+        Assert.Equal(1, F.ChangeLog.Items.Count)
+        Assert.Equal(XLChangeLogItem.LogEntryType.InsertRangeDown, F.ChangeLog(0).LogEntry)
+        Assert.Equal("Ann", F.CreateUser)
+        Assert.Equal("Bob", F.LastChangeUser)
+        Dim S As XLSheet = F("Sheet1")
+        Assert.Equal("(SUM(A1:A2) * 2)", S(3, 1).DisplayFormula)
+        Assert.Equal("(A1 + Data!A1)", S(3, 2).DisplayFormula)
+        Assert.Equal("(Sheet1!A3 + 1)", F("Data")(2, 1).DisplayFormula)
+        Assert.Equal("Label", S(1, 2).Data)
+        Assert.Equal({"Rate", "Total"}, F.RangeNames.ToArray.Select(Function(N) CType(N, XLRangeName).RangeName).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub AuditsPrecedentsDependentsReferencesAndErrors()
+        Dim F As XLFile = LoadData("Budget.xml")
+        Dim S As XLSheet = F("Sheet1")
+        Assert.Equal({"A1:A2"}, Refs(S(3, 1).Precedents))
+        Assert.Equal({"A1", "A2"}, Refs(CommonFns.UnCollapsePrecedents(S(3, 1).Precedents)))
+        Assert.Equal({"C1", "A3", "B3"}, Refs(S(1, 1).Dependents))
+        Assert.True(S(3, 2).hasExternalSheetRef)
+        Assert.False(S(3, 2).hasExternalFileRef)
+        Assert.True(S(3, 4).hasExternalFileRef)
+        Assert.Equal({"Other.xlsx"}, F.ExternalFileNames.ToArray)
+        Assert.True(S(3, 5).hasError)
+        Assert.Equal(1, F.Errors.Count)
+        Assert.True(S(1, 1).hasConstant)
+        Assert.False(S(1, 2).hasConstant)
+        ' C1 and C2 hold the same formula shape relative to their cells.
+        Assert.Equal({"C1", "C2"}, Refs(S.MatchingFormulas(S(1, 3))))
+        Assert.Equal({"C3"}, Refs(F.FindReferencestoRangeName("Rate")))
+    End Sub
+
+    <Fact>
+    Public Sub GroupsNeighbouringDependentsIntoRanges()
+        Dim F As XLFile = LoadData("Budget.xml")
+        Dim S As XLSheet = F("Sheet1")
+        Dim Cells As New ArrayList From {S(1, 3), S(2, 3), S(3, 1), S(3, 2), S(5, 2)}
+        Assert.Equal({"Sheet1!C1:C2", "Sheet1!A3:B3", "Sheet1!B5"}, Refs(CommonFns.CollapseDependents(Cells)))
+    End Sub
+
+    <Fact>
+    Public Sub ComparesWithTheChangeLogOffsets()
+        Dim Newer As XLFile = LoadData("Budget.xml"), Older As XLFile = LoadData("Budget_old.xml")
+        Older.LastWriteDate = #1/1/2026#
+        Newer.LastWriteDate = #2/1/2026#
+        Newer.Compareto(Older, True)
+        Dim S As XLSheet = Newer("Sheet1")
+        Assert.True(S(2, 3).ConstantChanged)
+        Assert.Equal("(A2 * 2)", S(2, 3).OldFormula)
+        ' Row 4 was inserted, so row 5 is compared with the old row 4.
+        Assert.True(S(5, 1).ConstantChanged)
+        Assert.False(S(5, 2).FormulaChanged Or S(5, 2).ConstantChanged)
+        Assert.False(S(3, 1).FormulaChanged Or S(3, 1).ConstantChanged)
+        Assert.True(Newer("Notes").wasInserted)
+        Assert.Equal({"Archive"}, Newer.DeletedSheets.ToArray.Select(Function(D) CType(D, XLSheet).SheetName).ToArray)
+    End Sub
+End Class
