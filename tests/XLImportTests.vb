@@ -68,7 +68,9 @@ Public Class XLImportTests
         Dim S As XLSheet = Newer("Sheet1")
         Assert.True(S(2, 3).ConstantChanged)
         Assert.Equal("(A2 * 2)", S(2, 3).OldFormula)
-        ' Row 4 was inserted, so row 5 is compared with the old row 4.
+        ' Row 4 was inserted, so it is marked and row 5 is compared with the old row 4.
+        Assert.Equal(1, S(4, 1).wasInserted)
+        Assert.Equal(0, S(5, 1).wasInserted)
         Assert.True(S(5, 1).ConstantChanged)
         Assert.False(S(5, 2).FormulaChanged Or S(5, 2).ConstantChanged)
         Assert.False(S(3, 1).FormulaChanged Or S(3, 1).ConstantChanged)

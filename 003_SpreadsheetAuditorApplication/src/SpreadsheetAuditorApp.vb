@@ -79,8 +79,10 @@ Public Class SpreadsheetAuditorApp
             lclGRID.Visible = False
 
 
-            ' get the registration Info
+            ' get the registration Info and set up the Info Panel with it; an expired trial shows
+            ' the panel below
             GetRegistrationInfo()
+            SetupInfoPanel()
             If isRegistered Then
                 TSOpen.Enabled = True
                 TSCompare.Enabled = True
@@ -99,9 +101,6 @@ Public Class SpreadsheetAuditorApp
                 TSRefresh.Enabled = False
                 Panel1.Visible = True
             End If
-
-            ' setup registration info in Info Panel
-            SetupInfoPanel()
 
         Catch ex As Exception
             Dim eh As New ErrorHandler(ErrorFile, "Application.Load", ex.Message, "", False)
@@ -129,10 +128,14 @@ Public Class SpreadsheetAuditorApp
             ' The Users access rule is added only when this call creates the folder. A folder that
             ' already exists keeps whatever ACL it has.
             Dim dInfo As DirectoryInfo = Directory.CreateDirectory(lclPath)
-            Dim dSecurity As DirectorySecurity = dInfo.GetAccessControl()
-            Dim isModified As Boolean = False
-            dSecurity.ModifyAccessRule(AccessControlModification.Add, usersAccessRule, isModified)
-            dInfo.SetAccessControl(dSecurity)
+            Try
+                Dim dSecurity As DirectorySecurity = dInfo.GetAccessControl()
+                Dim isModified As Boolean = False
+                dSecurity.ModifyAccessRule(AccessControlModification.Add, usersAccessRule, isModified)
+                dInfo.SetAccessControl(dSecurity)
+            Catch ex As PlatformNotSupportedException
+                ' Mono has no access control lists; the folder keeps the file system's own rights.
+            End Try
 
         End If
         Return lclPath

@@ -483,6 +483,7 @@ Public Class XLSheet
 
             Next
         Next
+        If UseOffsets Then MarkInsertionsDeletions(toSheet, LogFile)
 
 
     End Sub
@@ -684,21 +685,21 @@ Public Class XLSheet
                                 Select Case Li.LogEntry
                                     Case XLChangeLogItem.LogEntryType.DeleteRangeLeft
                                         'assign to MOC cell at same location, Value = 2
-                                        If toSheet.Cell(RNG.StartAddress.Row, I) IsNot Nothing Then
-                                            toSheet.Cell(RNG.StartAddress.Row, I).wasDeleted = 2
+                                        If toSheet.Cell(I, RNG.StartAddress.Column) IsNot Nothing Then
+                                            toSheet.Cell(I, RNG.StartAddress.Column).wasDeleted = 2
                                         End If
                                     Case XLChangeLogItem.LogEntryType.DeleteRangeUp
                                         'mark toSheet at this row = 1 / deleteUp
-                                        If toSheet.Cell(RNG.StartAddress.Row, I) IsNot Nothing Then
-                                            toSheet.Cell(RNG.StartAddress.Row, I).wasDeleted = 1
+                                        If toSheet.Cell(I, RNG.StartAddress.Column) IsNot Nothing Then
+                                            toSheet.Cell(I, RNG.StartAddress.Column).wasDeleted = 1
                                         End If
                                     Case XLChangeLogItem.LogEntryType.InsertRangeDown
-                                        If Me.Cell(RNG.StartAddress.Row, I) IsNot Nothing Then
-                                            Me.Cell(RNG.StartAddress.Row, I).wasInserted = 1 'down
+                                        If Me.Cell(I, RNG.StartAddress.Column) IsNot Nothing Then
+                                            Me.Cell(I, RNG.StartAddress.Column).wasInserted = 1 'down
                                         End If
                                     Case XLChangeLogItem.LogEntryType.InsertRangeRight
-                                        If Me.Cell(RNG.StartAddress.Row, I) IsNot Nothing Then
-                                            Me.Cell(RNG.StartAddress.Row, I).wasInserted = 2 'across
+                                        If Me.Cell(I, RNG.StartAddress.Column) IsNot Nothing Then
+                                            Me.Cell(I, RNG.StartAddress.Column).wasInserted = 2 'across
                                         End If
                                 End Select
                             Next
