@@ -2,10 +2,10 @@ Imports XLImport
 Imports Xunit
 
 Public Class XLImportTests
-    Friend Shared Function LoadData(ByVal Name As String) As XLFile
+    Friend Shared Function LoadData(ByVal Name As String, Optional ByVal RealName As String = Nothing) As XLFile
         Dim F As New XLFile With {.ErrorFile = IO.Path.Combine(IO.Path.GetTempPath, "SSATestErrors.log")}
         Dim P As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", Name)
-        F.Load(P, P.Replace(".xml", ".xlsx"))
+        F.Load(P, If(RealName, P.Replace(".xml", ".xlsx")))
         Return F
     End Function
 

@@ -20,10 +20,10 @@ Public Class SSAFile
     Private lclGroupPrecedents As Boolean = True
     Private lclGroupDependents As Boolean = False
 
-    Private lclGrid As GBGrid2 = Nothing
+    Friend lclGrid As GBGrid2 = Nothing
     Private lclSheet As XLSheet = Nothing
     Private lclSheets As New List(Of XLSheet)
-    Private lclBitmap As Bitmap = Nothing
+    Friend lclBitmap As Bitmap = Nothing
     Private lclSelected As SSACell = Nothing
     Private lclPrecedents As New ArrayList
     Private lclDependents As New ArrayList
