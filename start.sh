@@ -3,7 +3,7 @@
 # On a display it uses that one (DISPLAY); without one it runs under Xvfb.
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
-dotnet build "$here/003_SpreadsheetAuditorApplication/src/SpreadsheetAuditorApplication.vbproj" -nologo -v q >/dev/null
+dotnet build "$here/003_SpreadsheetAuditorApplication/src/SpreadsheetAuditorApplication.vbproj" -nologo -v q -clp:ErrorsOnly
 exe="$here/003_SpreadsheetAuditorApplication/src/bin/Debug/net48/SpreadsheetAuditorApplication.exe"
 export MONO_IOMAP=all
 if [ -n "${DISPLAY:-}" ]; then

@@ -19,7 +19,7 @@ End Class
 
 Public Class TestGrid
     Inherits SSAFile
-    Public Sub Click(ByVal X As Integer, ByVal Y As Integer)
+    Public Sub ClickAt(ByVal X As Integer, ByVal Y As Integer)
         OnMouseDown(New MouseEventArgs(MouseButtons.Left, 1, X, Y, 0))
     End Sub
     Public Sub Key(ByVal K As Keys)
@@ -155,7 +155,7 @@ Public Class ProgramTests
 
     Private Sub ClickCell(ByVal G As TestGrid, ByVal Row As Integer, ByVal Col As Integer)
         Dim R As Rectangle = G.lclGrid.GetRectangleForCell(Row, Col, True)
-        G.Click(R.Left + 5, R.Top + 5)
+        G.ClickAt(R.Left + 5, R.Top + 5)
     End Sub
 
     <Fact>
@@ -169,13 +169,13 @@ Public Class ProgramTests
             ' After a key down the same point shows the next row.
             Dim R As Rectangle = G.lclGrid.GetRectangleForCell(3, 1, True)
             G.Key(Keys.Down)
-            G.Click(R.Left + 5, R.Top + 5)
+            G.ClickAt(R.Left + 5, R.Top + 5)
             Assert.StartsWith("A4:", G.StatusLine.Text)
             G.SheetPicker.SelectedIndex = 1
             ClickCell(G, 2, 1)
             Assert.Equal("A2: (Sheet1!A3 + 1)    elsewhere: Sheet1!A3, Sheet1!A1:A2", G.StatusLine.Text)
             ' A click outside the cells clears the audit.
-            G.Click(2, 2)
+            G.ClickAt(2, 2)
             Assert.Equal("", G.StatusLine.Text)
         End Using
         ' Before any file is set the control draws nothing and does not fail.

@@ -901,7 +901,12 @@ Public Class SpreadsheetAuditorApp
             Dim HProcess As New System.Diagnostics.Process
             HProcess.StartInfo.FileName = Filename
             HProcess.StartInfo.WindowStyle = ProcessWindowStyle.Normal
-            HProcess.Start()
+            Try
+                HProcess.Start()
+            Catch ex As System.ComponentModel.Win32Exception
+                ' Mono cannot open a document through the shell; the desktop's opener does it.
+                Process.Start("xdg-open", """" & Filename & """")
+            End Try
         End If
 
     End Sub
