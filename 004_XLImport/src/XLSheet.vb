@@ -456,7 +456,8 @@ Public Class XLSheet
     ''' <summary>
     ''' Each cell of this sheet is compared with the cell of toSheet at (R+Roffset, C+Coffset), with
     ''' both offsets recomputed per cell from the whole log. Where the shifted address falls outside
-    ''' toSheet, toCell is Nothing.
+    ''' toSheet, toCell is Nothing. With UseOffsets the cells the log inserted or deleted are then
+    ''' marked.
     ''' </summary>
     Public Sub SGCompare2(ByVal toSheet As XLSheet, ByVal relative As Boolean, ByVal MatchFiles As Boolean, ByVal MatchSheets As Boolean, ByVal LogFile As XLChangeLog, ByVal UseOffsets As Boolean)
         'if UseOffsets = True then
