@@ -1,5 +1,7 @@
 Imports System.IO
 Imports ClosedXML.Excel
+Imports DocumentFormat.OpenXml
+Imports DocumentFormat.OpenXml.Packaging
 Imports Spreadsheet_Auditor_Application
 Imports XLImport
 Imports Xunit
@@ -12,8 +14,41 @@ Imports Xunit
 ''' </summary>
 Public Class TestForm
     Inherits SpreadsheetAuditorApp
+    ''' <summary>
+    ''' Files reach a form that allows drops, as they do on the desktop.
+    ''' </summary>
     Public Sub Drop(ParamArray Files() As String)
-        OnDragDrop(New DragEventArgs(New DataObject(DataFormats.FileDrop, Files), 0, 0, 0, DragDropEffects.All, DragDropEffects.All))
+        If AllowDrop Then OnDragDrop(New DragEventArgs(New DataObject(DataFormats.FileDrop, Files), 0, 0, 0, DragDropEffects.All, DragDropEffects.All))
+    End Sub
+    Public Sub Key(ByVal K As Keys)
+        OnKeyDown(New KeyEventArgs(K))
+    End Sub
+End Class
+
+''' <summary>
+''' While it runs, each modal dialog that opens is recorded by its type name and handed to Answer,
+''' or closed, so that a test never blocks on one.
+''' </summary>
+Public Class DialogWatcher
+    Implements IDisposable
+    Public ReadOnly Seen As New List(Of String)
+    Private ReadOnly Answer As Action(Of Form)
+    Private WithEvents Tick As New Timer With {.Interval = 100}
+
+    Public Sub New(Optional ByVal Answer As Action(Of Form) = Nothing)
+        Me.Answer = Answer
+        Tick.Start()
+    End Sub
+
+    Private Sub Tick_Tick(sender As Object, e As EventArgs) Handles Tick.Tick
+        For Each F As Form In Application.OpenForms.Cast(Of Form).Where(Function(O) O.Modal).ToArray
+            Seen.Add(F.GetType.Name)
+            If Answer Is Nothing Then F.Close() Else Answer(F)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Tick.Dispose()
     End Sub
 End Class
 
@@ -31,18 +66,24 @@ Public Class ProgramTests
     Implements IDisposable
     Private ReadOnly DataPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "VelreRen")
     Private ReadOnly RegFile As String = Path.Combine(DataPath, "ssard2.gba")
+    Private ReadOnly PrefsFile As String = Path.Combine(DataPath, "SSAApp.gbp")
+    Private ReadOnly ErrorLog As String = Path.Combine(DataPath, "SSAAppErrors.log")
     Private ReadOnly Saved As Byte() = If(File.Exists(RegFile), File.ReadAllBytes(RegFile), Nothing)
+    Private ReadOnly SavedPrefs As Byte() = If(File.Exists(PrefsFile), File.ReadAllBytes(PrefsFile), Nothing)
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Saved Is Nothing Then File.Delete(RegFile) Else File.WriteAllBytes(RegFile, Saved)
+        If SavedPrefs Is Nothing Then File.Delete(PrefsFile) Else File.WriteAllBytes(PrefsFile, SavedPrefs)
     End Sub
 
     ''' <summary>
     ''' Starts the form with the registration file's install date set Days back: the date is the
     ''' third of its strings, kept as plain text.
     ''' </summary>
-    Private Function StartForm(ByVal DaysBack As Integer) As TestForm
+    Private Function StartForm(ByVal DaysBack As Integer, Optional ByVal Prefs As QuateVan = Nothing) As TestForm
         If File.Exists(RegFile) Then File.Delete(RegFile)
+        If File.Exists(PrefsFile) Then File.Delete(PrefsFile)
+        If Prefs IsNot Nothing Then Prefs.Save(PrefsFile)
         Using First As New TestForm
             First.Show()
         End Using
@@ -92,12 +133,77 @@ Public Class ProgramTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A workbook whose formulas carry empty results, as other programs write them.
+    ''' </summary>
+    Private Function MakeUncalculatedBook() As String
+        Dim P As String = Path.Combine(Path.GetTempPath, "SSAValues.xlsx")
+        Using WB As New XLWorkbook
+            Dim WS As IXLWorksheet = WB.AddWorksheet("Sheet1")
+            WS.Cell("A1").Value = 3
+            WS.Cell("B1").Value = 5
+            WS.Cell("C1").FormulaA1 = "A1*B1"
+            WS.Cell("D1").FormulaA1 = "1/0"
+            WS.Cell("E1").FormulaA1 = "SUM(A1:A20)"
+            WB.SaveAs(P)
+        End Using
+        Using D As SpreadsheetDocument = SpreadsheetDocument.Open(P, True)
+            For Each C As Spreadsheet.Cell In D.WorkbookPart.WorksheetParts.First.Worksheet.Descendants(Of Spreadsheet.Cell)
+                If C.CellFormula IsNot Nothing Then C.CellValue = New Spreadsheet.CellValue("")
+            Next
+        End Using
+        Return P
+    End Function
+
+    <Fact>
+    Public Sub FormulaCellsShowTheirComputedValues()
+        Using F As TestForm = StartForm(0)
+            F.Drop(MakeUncalculatedBook)
+            Assert.Equal({"15", "#DIV/0!"}, {CStr(F.lclGRID.File("Sheet1")(1, 3).Data), CStr(F.lclGRID.File("Sheet1")(1, 4).Data)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUngroupedRangePastTheSheetOutlinesItsCells()
+        Using F As TestForm = StartForm(0), G As New TestGrid With {.Size = New Size(800, 400)}
+            F.Drop(MakeUncalculatedBook)
+            G.SetFileObjects(F.lclGRID.File)
+            G.GroupPrecedents = False
+            ClickCell(G, 1, 5)
+            Assert.Equal("E1: SUM(A1:A20)", G.StatusLine.Text)
+            Dim A1 As Rectangle = G.lclGrid.GetRectangleForCell(1, 1, True)
+            Assert.Equal(Color.Blue.ToArgb, G.lclBitmap.GetPixel(A1.Left + 20, A1.Top).ToArgb)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnreadableWorkbookIsLoggedAndLeavesTheFormRunning()
+        Dim Bad As String = Path.Combine(Path.GetTempPath, "SSAOld.xls")
+        File.WriteAllText(Bad, "not a workbook")
+        Using F As TestForm = StartForm(0), W As New DialogWatcher
+            F.Drop(Bad)
+            Assert.Equal("Spreadsheet Auditor", F.Text)
+            Assert.True(F.PictureBox1.Visible)
+            Assert.Equal({"ErrorHandlerForm"}, W.Seen)
+            Assert.StartsWith("GetXLFile, ", File.ReadAllLines(ErrorLog).Last)
+            Assert.EndsWith(", " & Bad, File.ReadAllLines(ErrorLog).Last)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AnExpiredTrialDisablesTheFileButtons()
-        Using F As TestForm = StartForm(11)
+        Using F As TestForm = StartForm(11), W As New DialogWatcher
             Assert.Equal("Trial Period has expired.", F.RegLabel.Text)
             Assert.True(F.Panel1.Visible)
             Assert.False(F.TSOpen.Enabled Or F.TSCompare.Enabled Or F.TSOptions.Enabled Or F.TSRefresh.Enabled)
+            ' Neither the keys nor a drop get past it.
+            F.Key(Keys.Control Or Keys.D1)
+            F.Key(Keys.Control Or Keys.D2)
+            Application.DoEvents()
+            Assert.Empty(W.Seen)
+            F.Drop(MakeBook("SSAOlder.xlsx", 2))
+            Assert.False(F.lclGRID.AllowDrop)
+            Assert.Equal("Spreadsheet Auditor", F.Text)
         End Using
         ' The last day of the trial still counts.
         Using F As TestForm = StartForm(10)
@@ -127,6 +233,65 @@ Public Class ProgramTests
         Dim Defaults As New QuateVan
         Defaults.Load(FileName)
         Assert.Equal(3, Defaults.PrecedentsLevel)
+    End Sub
+
+    <Fact>
+    Public Sub DefaultAuditSettingsReachTheToolbarAndTheGrid()
+        Dim P As New QuateVan
+        P.PrecedentsLevel = 5
+        P.DependentsLevel = 1
+        P.GroupPrecedents = False
+        P.GroupDependents = True
+        Using F As TestForm = StartForm(0, P)
+            Assert.Equal({5D, 1D}, {F.TSPrecedentsLevels.Value, F.TSDependentsLevels.Value})
+            Assert.Equal({5, 1}, {F.lclGRID.PrecedentsLevels, F.lclGRID.DependentsLevels})
+            Assert.Equal({False, True}, {F.lclGRID.GroupPrecedents, F.lclGRID.GroupDependents})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AboutSavesAChangedNameAndKeyForTheNextStart()
+        Dim Shown As New List(Of String)
+        Dim Answer As Action(Of Form) = Sub(D As Form)
+                                            Dim A As NewAbout = D
+                                            Shown.Add(A.InputUser.Text)
+                                            A.InputUser.Text = "Bob"
+                                            A.InputKey.Text = "ABCDEFGHJK"
+                                            A.OK_Button.PerformClick()
+                                        End Sub
+        Using F As TestForm = StartForm(0), W As New DialogWatcher(Answer)
+            F.TSAbout.PerformClick()
+        End Using
+        Using F As New TestForm, W As New DialogWatcher(Answer)
+            F.Show()
+            ' A wrong key leaves the trial as it was.
+            Assert.Equal("10 days left in Trial Period.", F.RegLabel.Text)
+            F.TSAbout.PerformClick()
+        End Using
+        Assert.Equal({"", "Bob"}, Shown)
+    End Sub
+
+    <Fact>
+    Public Sub F1HandsTheHelpFileToTheDesktopsOpener()
+        Dim Bin As String = Path.Combine(Path.GetTempPath, "SSAOpener"), Called As String = Path.Combine(Bin, "called.txt")
+        Directory.CreateDirectory(Bin)
+        File.Delete(Called)
+        File.WriteAllText(Path.Combine(Bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > " & Called & ".part && mv " & Called & ".part " & Called & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(Bin, "xdg-open")).WaitForExit()
+        Dim OldPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", Bin & ":" & OldPath)
+        Try
+            Using F As TestForm = StartForm(0)
+                F.Key(Keys.F1)
+            End Using
+            For Waited As Integer = 1 To 50
+                If File.Exists(Called) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Spreadsheet Auditor Help - Stand-alone Version.pdf"), File.ReadAllText(Called).Trim)
+        Finally
+            Environment.SetEnvironmentVariable("PATH", OldPath)
+        End Try
     End Sub
 
     <Fact>
@@ -182,6 +347,7 @@ Public Class ProgramTests
         Using Empty As New SSAFile
             Empty.NewDraw(True)
             Empty.Refresh()
+            Assert.Null(Empty.lclBitmap)
         End Using
     End Sub
 

@@ -72,6 +72,12 @@ Public Class SpreadsheetAuditorApp
                 Me.WindowState = FormWindowState.Normal
             End If
 
+            ' The default audit settings; the toolbar's handlers pass them on to the grid
+            TSPrecedentsLevels.Value = Prefs.PrecedentsLevel
+            TSDependentsLevels.Value = Prefs.DependentsLevel
+            TSPrecedentsGrouped.Checked = Prefs.GroupPrecedents
+            TSDependentsGrouped.Checked = Prefs.GroupDependents
+
             OpenFileDialog1.Filter = "All Excel Files (*.xlsx; *.xlsm; *.xlsb; *.xls)|*.xlsx; *.xlsm; *.xlsb; *.xls|All Files (*.*)|*.*"
             OpenFileDialog1.InitialDirectory = Prefs.DefaultDirectory
 
@@ -99,6 +105,8 @@ Public Class SpreadsheetAuditorApp
                 TSCompare.Enabled = False
                 TSOptions.Enabled = False
                 TSRefresh.Enabled = False
+                Me.AllowDrop = False
+                lclGRID.AllowDrop = False
                 Panel1.Visible = True
             End If
 
@@ -612,7 +620,7 @@ Public Class SpreadsheetAuditorApp
     Private Sub SpreadsheetAuditorApp_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         ' KeyPreview is set on the form, so these keys arrive before the focused control sees
         ' them. D1 and D2 are the top-row digit keys, so Ctrl+1 opens a file and Ctrl+2 opens a
-        ' comparison.
+        ' comparison, through their buttons, which do nothing while disabled.
         lclCtrl = e.Control
 
         Select Case e.KeyCode
@@ -624,12 +632,12 @@ Public Class SpreadsheetAuditorApp
                 e.Handled = True
             Case Keys.D1
                 If lclCtrl Then
-                    TSOpenFile_Click(sender, e)
+                    TSOpen.PerformClick()
                     e.Handled = True
                 End If
             Case Keys.D2
                 If lclCtrl Then
-                    TSCompareFile_Click(sender, e)
+                    TSCompare.PerformClick()
                     e.Handled = True
                 End If
         End Select
@@ -781,11 +789,17 @@ Public Class SpreadsheetAuditorApp
     End Function
 
     Private Function GetXLFile(ByVal FileName As String) As XLFile
-        Dim lclXMLFile As String = CreateXMLFile(FileName)
-        Dim lclFile As XLFile = New XLFile
-        lclFile.ErrorFile = ErrorFile
-        lclFile.Load(lclXMLFile, FileName)
-        Return lclFile
+        ' A workbook that Excel cannot open gives Nothing
+        Try
+            Dim lclXMLFile As String = CreateXMLFile(FileName)
+            Dim lclFile As XLFile = New XLFile
+            lclFile.ErrorFile = ErrorFile
+            lclFile.Load(lclXMLFile, FileName)
+            Return lclFile
+        Catch ex As Exception
+            Dim eh As New ErrorHandler(ErrorFile, "GetXLFile", ex.Message, FileName, Prefs.NotifyErrors)
+            Return Nothing
+        End Try
 
     End Function
 

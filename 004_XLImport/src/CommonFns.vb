@@ -179,9 +179,14 @@ Public Class CommonFns
                     UnCollapsePrecedents.Add(OCR)
                 Else
                     Dim Cells As ArrayList = OCR.toCell
-                    For Ctr2 = 0 To Cells.Count - 1
-                        UnCollapsePrecedents.Add(Cells(Ctr2).tocellref)
-                    Next
+                    If Cells Is Nothing Then
+                        ' A reference to another file gives no cells and passes as it is.
+                        UnCollapsePrecedents.Add(OCR)
+                    Else
+                        For Ctr2 = 0 To Cells.Count - 1
+                            If Cells(Ctr2) IsNot Nothing Then UnCollapsePrecedents.Add(Cells(Ctr2).tocellref)
+                        Next
+                    End If
                 End If
             ElseIf TypeOf Src(CtR) Is XLRangeName Then
                 UnCollapsePrecedents.Add(Src(CtR))

@@ -15,7 +15,8 @@ Public Class Workbook
     Friend Sub New(ByVal App As Application, ByVal FullName As String)
         lclApplication = App
         lclFullName = FullName
-        lclBook = New XLWorkbook(FullName)
+        ' Excel computes, on open, the formulas of a workbook saved without their results.
+        lclBook = New XLWorkbook(FullName, New LoadOptions With {.RecalculateAllFormulas = True})
         For Each S As IXLWorksheet In lclBook.Worksheets
             lclSheets.Add(New Worksheet(Me, S))
         Next
