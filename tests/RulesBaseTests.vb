@@ -1,6 +1,7 @@
 Imports GalteNor.RulesBase
 Imports GalteNor.RulesBase.Caching
 Imports GalteNor.RulesBase.Translation
+Imports System.Threading.Tasks
 Imports Xunit
 
 ''' <summary>
@@ -65,6 +66,16 @@ Public Class RulesBaseTests
     End Sub
 
     <Fact>
+    Public Sub ANumberAfterAMixOfTypesLeavesItMixed()
+        Assert.Equal(ParameterArray.SubTypeValue.Mixed, New ParameterArray From {1, "x", 2}.SubType)
+    End Sub
+
+    <Fact>
+    Public Sub ACallWithNoParametersReadsAsEmptyBrackets()
+        Assert.Equal("NOW()", New Expression("NOW").ToString)
+    End Sub
+
+    <Fact>
     Public Sub DeepMatchComparesNumbersByValueAndArraysByItem()
         Assert.True(AssortedRoutines.SGMatch2(Nothing, Nothing))
         Assert.False(AssortedRoutines.SGMatch2(Nothing, 1))
@@ -116,6 +127,32 @@ Public Class RulesBaseTests
         Assert.Contains("removed c = 3", Events)
         Assert.Contains("modified b = 2", Events)
         Assert.Equal(Older, Newer)
+    End Sub
+
+    <Fact>
+    Public Sub ApplyingMovesPutsTheRulesBackInOrder()
+        Dim Older As New RuleSet
+        For Each T As String In {"a = 1", "b = 2", "c = 3", "d = 4"}
+            Older.Add(MakeRule(T))
+        Next
+        Dim Newer As RuleSet = Older.Clone
+        Newer.MoveRule(3, 0)
+        Newer.MoveRule(3, 1)
+        Newer.MoveRule(3, 2)
+        Assert.Equal("d = 4", Newer(0).PlainText)
+        Newer.ApplyChanges(Newer.Difference(Older))
+        Assert.Equal({"a = 1", "b = 2", "c = 3", "d = 4"}, Newer.RuleArray.Select(Function(R) R.PlainText).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub ExplicitDefinitionSearchEndsOnASetOfRules()
+        Dim S As New RuleSet
+        For Each T As String In {"a = 1", "b = 2", "c = 3", "d = 4"}
+            S.Add(MakeRule(T))
+        Next
+        Dim Search As Task(Of Boolean) = Task.Run(Function() S.ExplicitDefinitionExists(New Variable("a")))
+        Assert.True(Search.Wait(5000))
+        Assert.False(Search.Result)
     End Sub
 
     <Fact>

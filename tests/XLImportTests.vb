@@ -77,4 +77,15 @@ Public Class XLImportTests
         Assert.True(Newer("Notes").wasInserted)
         Assert.Equal({"Archive"}, Newer.DeletedSheets.ToArray.Select(Function(D) CType(D, XLSheet).SheetName).ToArray)
     End Sub
+
+    <Fact>
+    Public Sub AnInsertedWholeRowIsMarkedToItsLastColumn()
+        Dim Newer As XLFile = LoadData("Budget.xml"), Older As XLFile = LoadData("Budget_old.xml")
+        Older.LastWriteDate = #1/1/2026#
+        Newer.LastWriteDate = #2/1/2026#
+        Newer.ChangeLog.Items.Clear()
+        Newer.ChangeLog.Add(New XLChangeLogItem(#1/10/2026#, XLChangeLogItem.LogEntryType.InsertRangeDown, "Sheet1!$3:$3", "Bob"))
+        Newer.Compareto(Older, True)
+        Assert.Equal({1, 1}, {Newer("Sheet1")(3, 1).wasInserted, Newer("Sheet1")(3, 5).wasInserted})
+    End Sub
 End Class

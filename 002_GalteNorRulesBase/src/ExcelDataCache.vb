@@ -156,7 +156,7 @@ Public Class ExcelDataCache
 
     ''' <summary>
     ''' Reads one column, rows 1 to Rows.Count. Blank handling follows
-    ''' DefaultImportSettings.BlankCellProcessing. Skip adds nothing, so the result can be
+    ''' options.BlankCellProcessing. Skip adds nothing, so the result can be
     ''' shorter than the range.
     ''' </summary>
     Public Shared Function ProcessRange(ByVal excelRange As Object, ByVal column As Integer, ByVal translate As Boolean,
@@ -165,9 +165,9 @@ Public Class ExcelDataCache
         Dim element As Object
         Dim retVal As New ParameterArray
         For i01 As Integer = 1 To excelRange.Rows.Count
-            element = ProcessContent(excelRange, i01, column, translator)
+            element = ProcessContent(excelRange, i01, column, translator, options)
             If element Is Nothing Then
-                Select Case DefaultImportSettings.BlankCellProcessing
+                Select Case options.BlankCellProcessing
                     Case ExcelDataCache.ImportOptions.BlankCellProcessingOptions.ImportAsIs
                         retVal.Add(New SGNull(True))
                     Case ExcelDataCache.ImportOptions.BlankCellProcessingOptions.ReplaceWithZeroes
@@ -192,7 +192,7 @@ Public Class ExcelDataCache
     ''' blank.
     ''' </summary>
     Public Shared Function ProcessContent(ByVal excelRange As Object, ByVal row As Integer, ByVal column As Integer,
-                                          ByVal translator As iTranslator) As Object
+                                          ByVal translator As iTranslator, ByVal options As ImportOptions) As Object
         Dim retVal As Object = Nothing
         Try
             retVal = excelRange.Cells(row, column).Value
@@ -203,9 +203,9 @@ Public Class ExcelDataCache
                 ' An empty string throws here and ends up as Nothing, which is handled like a
                 ' blank cell. The "V" prefix comes before quoting, so "_x" becomes "'V_x'".
                 If retVal.Chars(0) = "_"c Then retVal = retVal.ToString.Insert(0, "V")
-                If Not (DefaultImportSettings.TreatStringCellsAsVariables) Then retVal = "'" + retVal.ToString + "'"
+                If Not (options.TreatStringCellsAsVariables) Then retVal = "'" + retVal.ToString + "'"
                 'Process Operators in Excel value
-                If DefaultImportSettings.ReplaceOperators Then retVal = translator.ReplaceOperators(retVal)
+                If options.ReplaceOperators Then retVal = translator.ReplaceOperators(retVal)
             End If
         Catch ex As Exception
             retVal = Nothing

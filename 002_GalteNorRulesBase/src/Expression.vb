@@ -117,7 +117,7 @@ Public Class Expression
                     If wk.Length > 2 Then
                         Return lclOp + "(" + wk.Substring(1, wk.Length - 2) + ")"
                     Else ' no paramters, so just return the op + ()
-                        Return lclOp + "(" + wk + ")"
+                        Return lclOp + "()"
                     End If
             End Select
         Catch ex As Exception

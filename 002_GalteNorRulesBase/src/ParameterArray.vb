@@ -97,7 +97,7 @@ Public Class ParameterArray
                t2 = SubTypeValue.Numeric Then
               t = SubTypeValue.Numeric
             Else
-              t = SubTypeValue.Mixed
+              Return SubTypeValue.Mixed
             End If
           Else
             Return SubTypeValue.Mixed

@@ -270,8 +270,8 @@ Public Class RuleSet
                      AssortedRoutines.SGMatch2(V, xp.ExplicitRight) Then
                         ExplicitDefinitionExists = True
                     End If
-                    x = x + 1
                 End If
+                x = x + 1
             End While
 
         End Get
@@ -294,8 +294,8 @@ Public Class RuleSet
                      AssortedRoutines.SGMatch2(E, xp.ExplicitRight) Then
                         ExplicitDefinitionExists = True
                     End If
-                    x = x + 1
                 End If
+                x = x + 1
             End While
 
         End Get
@@ -467,10 +467,10 @@ Public Class RuleSet
                     orig.PlainText = change.Rule.PlainText
                 Case RuleVersionInfo.ChangeType.Move
                     orig = rules(change.Rule.ID)
-                    ' OriginalIndex is the position in the compared set. MoveRule is called with
-                    ' NewIndex, this set's position, as the source.
+                    ' OriginalIndex is the position in the compared set. The rule moves there from
+                    ' where it is now, which earlier moves may have changed.
                     If Me.IndexOf(orig) <> change.OriginalIndex Then
-                        Me.MoveRule(change.NewIndex, change.OriginalIndex)
+                        Me.MoveRule(Me.IndexOf(orig), change.OriginalIndex)
                     End If
             End Select
         Next

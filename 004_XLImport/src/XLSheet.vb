@@ -659,7 +659,7 @@ Public Class XLSheet
 
                     If RNG.Sheet = Me.SheetName Then
                         If RNG.isWholeRow Then
-                            For I As Integer = 1 To Me.Columns - 1
+                            For I As Integer = 1 To Me.Columns
                                 Select Case Li.LogEntry
                                     Case XLChangeLogItem.LogEntryType.DeleteRangeLeft
                                         'assign to MOC cell at same location, Value = 2
@@ -682,7 +682,7 @@ Public Class XLSheet
                                 End Select
                             Next
                         ElseIf RNG.isWholeColumn Then
-                            For I As Integer = 1 To Me.Rows - 1
+                            For I As Integer = 1 To Me.Rows
                                 Select Case Li.LogEntry
                                     Case XLChangeLogItem.LogEntryType.DeleteRangeLeft
                                         'assign to MOC cell at same location, Value = 2
