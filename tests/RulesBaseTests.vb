@@ -129,12 +129,17 @@ Public Class RulesBaseTests
         Assert.Equal(Older, Newer)
     End Sub
 
+    Private Function FourRules() As RuleSet
+        Dim S As New RuleSet
+        For Each T As String In {"a = 1", "b = 2", "c = 3", "d = 4"}
+            S.Add(MakeRule(T))
+        Next
+        Return S
+    End Function
+
     <Fact>
     Public Sub ApplyingMovesPutsTheRulesBackInOrder()
-        Dim Older As New RuleSet
-        For Each T As String In {"a = 1", "b = 2", "c = 3", "d = 4"}
-            Older.Add(MakeRule(T))
-        Next
+        Dim Older As RuleSet = FourRules()
         Dim Newer As RuleSet = Older.Clone
         Newer.MoveRule(3, 0)
         Newer.MoveRule(3, 1)
@@ -146,10 +151,7 @@ Public Class RulesBaseTests
 
     <Fact>
     Public Sub ExplicitDefinitionSearchEndsOnASetOfRules()
-        Dim S As New RuleSet
-        For Each T As String In {"a = 1", "b = 2", "c = 3", "d = 4"}
-            S.Add(MakeRule(T))
-        Next
+        Dim S As RuleSet = FourRules()
         Dim Search As Task(Of Boolean) = Task.Run(Function() S.ExplicitDefinitionExists(New Variable("a")))
         Assert.True(Search.Wait(5000))
         Assert.False(Search.Result)

@@ -22,26 +22,39 @@ Public Class SSAFile
 
     Friend lclGrid As GBGrid2 = Nothing
     Private lclSheet As XLSheet = Nothing
-    Private lclSheets As New List(Of XLSheet)
+    Private lclSheets As New ArrayList
     Friend lclBitmap As Bitmap = Nothing
     Private lclSelected As SSACell = Nothing
     Private lclPrecedents As New ArrayList
     Private lclDependents As New ArrayList
-    Private lclHeaderStyle As New SimpleStyle With {.BackColor = Brushes.Gainsboro, .NumberFormat = "0"}
-    Private lclBodyStyle As New SimpleStyle With {.NumberFormat = "General Number"}
-    Private PrecedentPen As New Pen(Color.Blue, 2)
-    Private DependentPen As New Pen(Color.Red, 2)
+    Private lclHeaderStyle As New SimpleStyle
+    Private lclBodyStyle As New SimpleStyle
+    Private lclPrecedentPen As New Pen(Color.Blue, 2)
+    Private lclDependentPen As New Pen(Color.Red, 2)
 
-    Friend WithEvents SheetPicker As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Left, .Width = 220, .TabStop = False}
-    Friend StatusLine As New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft, .AutoEllipsis = True}
-    Private BottomPanel As New Panel With {.Dock = DockStyle.Bottom, .Height = 24}
+    Friend WithEvents SheetPicker As New ComboBox
+    Friend StatusLine As New Label
+    Private lclBottomPanel As New Panel
 
     Public Sub New()
         DoubleBuffered = True
+        lclHeaderStyle.BackColor = Brushes.Gainsboro
+        lclHeaderStyle.NumberFormat = "0"
         lclHeaderStyle.StringFormat.Alignment = StringAlignment.Center
-        BottomPanel.Controls.Add(StatusLine)
-        BottomPanel.Controls.Add(SheetPicker)
-        Controls.Add(BottomPanel)
+        lclBodyStyle.NumberFormat = "General Number"
+
+        SheetPicker.DropDownStyle = ComboBoxStyle.DropDownList
+        SheetPicker.Dock = DockStyle.Left
+        SheetPicker.Width = 220
+        SheetPicker.TabStop = False
+        StatusLine.Dock = DockStyle.Fill
+        StatusLine.TextAlign = ContentAlignment.MiddleLeft
+        StatusLine.AutoEllipsis = True
+        lclBottomPanel.Dock = DockStyle.Bottom
+        lclBottomPanel.Height = 24
+        lclBottomPanel.Controls.Add(StatusLine)
+        lclBottomPanel.Controls.Add(SheetPicker)
+        Controls.Add(lclBottomPanel)
     End Sub
 
 #Region "Properties"
@@ -188,21 +201,32 @@ Public Class SSAFile
             .HeaderColumns = 1
             .TitleText = S.ParentFile.ShortFileName & " - " & S.SheetName
             .Width = ClientSize.Width
-            .Height = ClientSize.Height - BottomPanel.Height
+            .Height = ClientSize.Height - lclBottomPanel.Height
             .ColumnWidth(0) = 40
-            .Cell(0, 0) = New SimpleCell With {.Style = lclHeaderStyle}
+            .Cell(0, 0) = NewCell(New SimpleCell, 0, 0, lclHeaderStyle)
             For C As Integer = 1 To S.Columns
-                .Cell(0, C) = New SimpleCell With {.Row = 0, .Column = C, .Style = lclHeaderStyle, .CellValue = CommonFns.sharedCvtNumtoCol(C)}
+                .Cell(0, C) = NewCell(New SimpleCell, 0, C, lclHeaderStyle)
+                .Cell(0, C).CellValue = CommonFns.sharedCvtNumtoCol(C)
             Next
             For R As Integer = 1 To S.Rows
-                .Cell(R, 0) = New SimpleCell With {.Row = R, .Column = 0, .Style = lclHeaderStyle, .CellValue = R.ToString}
+                .Cell(R, 0) = NewCell(New SimpleCell, R, 0, lclHeaderStyle)
+                .Cell(R, 0).CellValue = R.ToString
                 For C As Integer = 1 To S.Columns
-                    .Cell(R, C) = New SSACell With {.Row = R, .Column = C, .Style = lclBodyStyle, .XLCell = S(R, C)}
+                    Dim Cell As New SSACell
+                    Cell.XLCell = S(R, C)
+                    .Cell(R, C) = NewCell(Cell, R, C, lclBodyStyle)
                 Next
             Next
         End With
         AuditCell(Nothing)
     End Sub
+
+    Private Function NewCell(ByVal Cell As SimpleCell, ByVal Row As Integer, ByVal Column As Integer, ByVal Style As SimpleStyle) As SimpleCell
+        Cell.Row = Row
+        Cell.Column = Column
+        Cell.Style = Style
+        Return Cell
+    End Function
 #End Region
 
 #Region "Drawing"
@@ -215,14 +239,14 @@ Public Class SSAFile
         Else
             If Resize Then
                 lclGrid.Width = ClientSize.Width
-                lclGrid.Height = ClientSize.Height - BottomPanel.Height
+                lclGrid.Height = ClientSize.Height - lclBottomPanel.Height
             End If
             Using Ref As New Bitmap(1, 1), G As Graphics = Graphics.FromImage(Ref)
                 lclBitmap = lclGrid.toBitMap(G)
             End Using
             Using G As Graphics = Graphics.FromImage(lclBitmap)
-                DrawAudit(lclPrecedents, PrecedentPen, G)
-                DrawAudit(lclDependents, DependentPen, G)
+                DrawAudit(lclPrecedents, lclPrecedentPen, G)
+                DrawAudit(lclDependents, lclDependentPen, G)
             End Using
         End If
         Invalidate()
@@ -245,10 +269,17 @@ Public Class SSAFile
     Private Sub DrawAudit(ByVal Items As ArrayList, ByVal P As Pen, ByVal G As Graphics)
         Dim Corner As Rectangle = lclGrid.GetRectangleForCell(0, 0, True)
         For Each Item As Object In Items
-            Dim Cells As List(Of XLCell) = CellsOf(Item).Where(Function(C) C.ParentSheet Is lclSheet).ToList
-            If Cells.Count > 0 Then
-                Dim R1 As Integer = Cells.Min(Function(C) C.Address.Row), R2 As Integer = Cells.Max(Function(C) C.Address.Row)
-                Dim C1 As Integer = Cells.Min(Function(C) C.Address.Column), C2 As Integer = Cells.Max(Function(C) C.Address.Column)
+            Dim R1 As Integer = Integer.MaxValue, R2 As Integer = 0
+            Dim C1 As Integer = Integer.MaxValue, C2 As Integer = 0
+            For Each Cell As XLCell In CellsOf(Item)
+                If Cell.ParentSheet Is lclSheet Then
+                    R1 = Math.Min(R1, Cell.Address.Row)
+                    R2 = Math.Max(R2, Cell.Address.Row)
+                    C1 = Math.Min(C1, Cell.Address.Column)
+                    C2 = Math.Max(C2, Cell.Address.Column)
+                End If
+            Next
+            If R2 > 0 Then
                 Do While R1 < R2 AndAlso lclGrid.GetRectangleForCell(R1, C1, True).Top < Corner.Bottom
                     R1 += 1
                 Loop
@@ -323,7 +354,8 @@ Public Class SSAFile
     ''' </summary>
     Private Function FollowLevels(ByVal Start As XLCell, ByVal Levels As Integer, ByVal Precedents As Boolean) As ArrayList
         Dim Found As New ArrayList
-        Dim Current As New List(Of XLCell) From {Start}
+        Dim Current As New ArrayList
+        Current.Add(Start)
         For Level As Integer = 1 To Levels
             Dim Items As New ArrayList
             For Each C As XLCell In Current
@@ -332,7 +364,12 @@ Public Class SSAFile
             If Precedents And Not lclGroupPrecedents Then Items = CommonFns.UnCollapsePrecedents(Items)
             If Not Precedents And lclGroupDependents Then Items = CommonFns.CollapseDependents(Items)
             Found.AddRange(Items)
-            Current = Items.Cast(Of Object).SelectMany(AddressOf CellsOf).Distinct.ToList
+            Current = New ArrayList
+            For Each Item As Object In Items
+                For Each C As XLCell In CellsOf(Item)
+                    If Not Current.Contains(C) Then Current.Add(C)
+                Next
+            Next
         Next
         Return Found
     End Function
@@ -341,12 +378,17 @@ Public Class SSAFile
     ''' The cells of this file that an audit item stands for: none for a range name or a reference
     ''' to another file.
     ''' </summary>
-    Private Function CellsOf(ByVal Item As Object) As List(Of XLCell)
+    Private Function CellsOf(ByVal Item As Object) As ArrayList
+        Dim Cells As New ArrayList
         Dim Found As Object = Item
         If TypeOf Item Is XLCellRef Then Found = CType(Item, XLCellRef).toCell
-        If TypeOf Found Is XLCell Then Return New List(Of XLCell) From {Found}
-        If TypeOf Found Is ArrayList Then Return CType(Found, ArrayList).OfType(Of XLCell).ToList
-        Return New List(Of XLCell)
+        If TypeOf Found Is XLCell Then Cells.Add(Found)
+        If TypeOf Found Is ArrayList Then
+            For Each C As Object In Found
+                If TypeOf C Is XLCell Then Cells.Add(C)
+            Next
+        End If
+        Return Cells
     End Function
 
     ''' <summary>
@@ -356,15 +398,24 @@ Public Class SSAFile
     Private Function StatusText(ByVal X As XLCell) As String
         Dim T As String = X.toCellRef.AddressStringA1.Substring(X.toCellRef.AddressStringA1.IndexOf("!") + 1) & ": " & X.DisplayFormula
         If lclCompareFile IsNot Nothing AndAlso X.OldFormula <> "" Then T &= "    was: " & X.OldFormula
-        Dim Elsewhere As New List(Of String)
-        For Each Item As Object In lclPrecedents.ToArray.Concat(lclDependents.ToArray)
-            If Not CellsOf(Item).Any(Function(C) C.ParentSheet Is lclSheet) Then
-                If TypeOf Item Is XLRangeName Then Elsewhere.Add(CType(Item, XLRangeName).RangeName)
-                If TypeOf Item Is XLCellRef Then Elsewhere.Add(CType(Item, XLCellRef).AddressStringA1Long)
-                If TypeOf Item Is XLCell Then Elsewhere.Add(CType(Item, XLCell).toCellRef.AddressStringA1Long)
+        Dim Items As New ArrayList(lclPrecedents)
+        Items.AddRange(lclDependents)
+        Dim Elsewhere As New ArrayList
+        For Each Item As Object In Items
+            Dim OnSheet As Boolean = False
+            For Each C As XLCell In CellsOf(Item)
+                If C.ParentSheet Is lclSheet Then OnSheet = True
+            Next
+            Dim Name As String = Nothing
+            If TypeOf Item Is XLRangeName Then Name = CType(Item, XLRangeName).RangeName
+            If TypeOf Item Is XLCellRef Then Name = CType(Item, XLCellRef).AddressStringA1Long
+            If TypeOf Item Is XLCell Then Name = CType(Item, XLCell).toCellRef.AddressStringA1Long
+            If Not OnSheet And Name IsNot Nothing AndAlso Not Elsewhere.Contains(Name) Then
+                If Elsewhere.Count = 0 Then T &= "    elsewhere: " Else T &= ", "
+                T &= Name
+                Elsewhere.Add(Name)
             End If
         Next
-        If Elsewhere.Count > 0 Then T &= "    elsewhere: " & String.Join(", ", Elsewhere.Distinct)
         Return T
     End Function
 #End Region

@@ -3,7 +3,6 @@
 Imports System.Runtime.InteropServices
 
 Public Enum XlWindowState
-    xlMaximized = -4137
     xlMinimized = -4140
     xlNormal = -4143
 End Enum

@@ -6,6 +6,7 @@ Imports System.Xml
 Imports ClosedXML.Excel
 
 Public Class Workbook
+    Private Const SS As String = "urn:schemas-microsoft-com:office:spreadsheet"
     Private lclApplication As Application
     Private lclFullName As String
     Private lclBook As XLWorkbook
@@ -63,7 +64,6 @@ Public Class Workbook
     ''' </summary>
     Public Sub SaveAs(ByVal Filename As String, ByVal FileFormat As XlFileFormat)
         If FileFormat <> XlFileFormat.xlXMLSpreadsheet Then Throw New COMException("This file format is not supported.")
-        Const SS As String = "urn:schemas-microsoft-com:office:spreadsheet"
         Using X As XmlWriter = XmlWriter.Create(Filename, New XmlWriterSettings With {.Indent = False})
             X.WriteStartDocument()
             X.WriteProcessingInstruction("mso-application", "progid=""Excel.Sheet""")
@@ -126,7 +126,6 @@ Public Class Workbook
     End Sub
 
     Private Shared Sub WriteNames(ByVal X As XmlWriter, ByVal Names As IXLDefinedNames, ByVal Depth As Integer)
-        Const SS As String = "urn:schemas-microsoft-com:office:spreadsheet"
         If Not Names.Any Then Return
         NewLine(X, Depth)
         X.WriteStartElement("", "Names", SS)
@@ -160,7 +159,6 @@ Public Class Workbook
     End Function
 
     Private Shared Sub WriteCell(ByVal X As XmlWriter, ByVal C As IXLCell)
-        Const SS As String = "urn:schemas-microsoft-com:office:spreadsheet"
         NewLine(X, 4)
         X.WriteStartElement("", "Cell", SS)
         X.WriteAttributeString("ss", "Index", SS, C.Address.ColumnNumber.ToString)
