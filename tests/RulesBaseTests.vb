@@ -16,6 +16,7 @@ Public Class TestTranslator
         Return TranslateExpression(T)
     End Function
     Public Function TranslateExpression(ByVal T As String) As Object Implements iTranslator.TranslateExpression
+        If T.Contains("*") Then Return New Expression("*", TranslateExpression(T.Split("*"c)(0).Trim), TranslateExpression(T.Split("*"c)(1).Trim))
         Dim D As Double
         If Double.TryParse(T, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, D) Then Return D
         Return New Variable(T)
@@ -150,11 +151,17 @@ Public Class RulesBaseTests
     End Sub
 
     <Fact>
-    Public Sub ExplicitDefinitionSearchEndsOnASetOfRules()
-        Dim S As RuleSet = FourRules()
-        Dim Search As Task(Of Boolean) = Task.Run(Function() S.ExplicitDefinitionExists(New Variable("a")))
+    Public Sub ExplicitDefinitionSearchReadsEveryRule()
+        Dim One As New RuleSet
+        One.Add(MakeRule("a = 1"))
+        Dim Search As Task(Of Boolean) = Task.Run(Function() One.ExplicitDefinitionExists(New Variable("a")))
         Assert.True(Search.Wait(5000))
-        Assert.False(Search.Result)
+        Assert.True(Search.Result)
+        Assert.False(One.ExplicitDefinitionExists(New Variable("z")))
+        Dim S As RuleSet = FourRules()
+        S.Add(MakeRule("e = d * 2"))
+        Assert.True(S.ExplicitDefinitionExists(New Expression("*", New Variable("d"), 2.0)))
+        Assert.False(S.ExplicitDefinitionExists(New Expression("*", New Variable("z"), 2.0)))
     End Sub
 
     <Fact>

@@ -52,6 +52,23 @@ Public Class XLImportTests
     End Sub
 
     <Fact>
+    Public Sub ANameReferenceClonesWithItsName()
+        Dim F As XLFile = LoadData("Budget.xml")
+        Dim RateRef As XLCellRef = CType(F("Sheet1")(3, 3).FormulaObject, GalteNor.RulesBase.Expression).Parameters(0)
+        Assert.Equal("Rate", RateRef.Clone.RangeName)
+        Assert.Equal("Rate", New XLCellRef("Rate").RangeName)
+    End Sub
+
+    <Fact>
+    Public Sub ANameMatchesOnlyACellWithItsFormula()
+        Dim F As XLFile = LoadData("Budget.xml")
+        Dim Rate As XLRangeName = F.RangeName("Rate")
+        Assert.True(Rate.FormulaMatch(F("Notes")(1, 2)))
+        Assert.False(Rate.FormulaMatch(F("Sheet1")(3, 3)))
+        Assert.False(Rate.FormulaMatch(F("Sheet1")(1, 1)))
+    End Sub
+
+    <Fact>
     Public Sub GroupsNeighbouringDependentsIntoRanges()
         Dim F As XLFile = LoadData("Budget.xml")
         Dim S As XLSheet = F("Sheet1")

@@ -259,11 +259,11 @@ Public Class RuleSet
             Dim x As Integer = 0
             ExplicitDefinitionExists = False
 
-            While x < Me.ruleObjectList.Count - 1 And Not ExplicitDefinitionExists
+            While x < Me.ruleObjectList.Count And Not ExplicitDefinitionExists
                 'Find out if it is in a LHS - (V=RHS); if it is and RHS has V
                 'then it is not a good rule.
-                If TypeOf Me.ruleObjectList(x) Is Expression Then
-                    Dim xp As Expression = CType(Me.ruleObjectList(x), Expression)
+                If TypeOf Me.ruleObjectList(x).TranslatedObject Is Expression Then
+                    Dim xp As Expression = CType(Me.ruleObjectList(x).TranslatedObject, Expression)
                     ' A match on either the explicit left side or the explicit right side counts,
                     ' and the search stops at the first match.
                     If AssortedRoutines.SGMatch2(V, xp.ExplicitLeft) OrElse _
@@ -285,11 +285,11 @@ Public Class RuleSet
             Dim x As Integer = 0
             ExplicitDefinitionExists = False
 
-            While x < Me.ruleObjectList.Count - 1 And Not ExplicitDefinitionExists
+            While x < Me.ruleObjectList.Count And Not ExplicitDefinitionExists
                 'Find out if it is in a LHS - (V=RHS); if it is and RHS has V
                 'then it is not a good rule.
-                If TypeOf Me.ruleObjectList(x) Is Expression Then
-                    Dim xp As Expression = CType(Me.ruleObjectList(x), Expression)
+                If TypeOf Me.ruleObjectList(x).TranslatedObject Is Expression Then
+                    Dim xp As Expression = CType(Me.ruleObjectList(x).TranslatedObject, Expression)
                     If AssortedRoutines.SGMatch2(E, xp.ExplicitLeft) OrElse _
                      AssortedRoutines.SGMatch2(E, xp.ExplicitRight) Then
                         ExplicitDefinitionExists = True

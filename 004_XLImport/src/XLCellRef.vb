@@ -62,6 +62,7 @@ Public Class XLCellRef
     End Sub
 
     Public Sub New(ByVal RngName As String)
+        StartCell = New XLAddress()
         StartAddress.RangeName = RngName
         EndAddress.RangeName = RngName
     End Sub

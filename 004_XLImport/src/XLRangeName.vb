@@ -413,7 +413,7 @@ Public Class XLRangeName
         If C.FormulaString = "" Then Return False
 
         ' Otherwise match.
-        Return Me.Match(CType(FormulaObject, XLRangeName), CBool(C.FormulaObject), True, True, False)
+        Return MatchObject(FormulaObject, C.FormulaObject, False, True, True)
 
     End Function
 
