@@ -68,5 +68,29 @@ Public Class GridTests
         Assert.Equal(Top, G.GetRectangleForCell(1, 1, True).Top)
         G.HandleKeyDown(Keys.Up, True, False, False)
         Assert.Equal(105, G.GetRectangleForCell(1, 1, True).Width)
+        ' Zoomed in, the last page still ends with the whole last column inside the grid.
+        G.Width = 950
+        G.Zoom = 2
+        G.HandleKeyDown(Keys.End, True, False, False)
+        Assert.True(G.GetRectangleForCell(49, 19, True).Right <= G.Width)
+    End Sub
+
+    <Fact>
+    Public Sub CellDrawsInItsStyleAtAnyWidth()
+        Dim C As New SimpleCell With {.CellValue = "WWWW", .Width = 100, .Height = 20, .Zoom = 1}
+        C.Style.ForeColor = Brushes.Red
+        C.Style.FontSize = 14
+        Using Host As New Bitmap(10, 10), HG As Graphics = Graphics.FromImage(Host), BM As Bitmap = C.toBitMap(HG)
+            Dim Red As Boolean = False
+            For X As Integer = 0 To BM.Width - 1
+                For Y As Integer = 0 To BM.Height - 1
+                    If BM.GetPixel(X, Y).ToArgb = Color.Red.ToArgb Then Red = True
+                Next
+            Next
+            Assert.True(Red)
+            ' A collapsed column still gives a one pixel wide cell.
+            C.Width = 0
+            Assert.Equal(1, C.toBitMap(HG).Width)
+        End Using
     End Sub
 End Class

@@ -121,7 +121,7 @@ Partial Public Class GBGrid2
         ' The row-wise twin of LastScrollCol: the first row of the final page.
         Dim TH As Integer = Height - CalculateHeight(0, lclHeaderRows - 1, 100000) - 45
         Dim LastR As Integer = Rows - 1
-        While Not (LastR <= lclHeaderRows Or TH < RowHeight(LastR))
+        While Not (LastR <= lclHeaderRows Or TH < RowHeight(LastR) * lclZoom)
             TH = CInt(TH - (RowHeight(LastR) * lclZoom))
             LastR -= 1
         End While

@@ -372,7 +372,9 @@ Partial Public Class GBGrid2
                     ' Width - 1 and Height - 1 keep the right and bottom edges of the outline
                     ' inside the bitmap.
                     TmpG.DrawRectangle(TmpPen, New Rectangle(0, 0, TmpBitMap.Width - 1, TmpBitMap.Height - 1))
+                    TmpPen.Dispose()
                 End If
+                TmpG.Dispose()
                 Return TmpBitMap
 
             Else
@@ -639,7 +641,7 @@ Partial Public Class GBGrid2
         ' columns 6 to 9 fill the last page.
         Dim TW As Integer = Width - CalculateWidth(0, lclHeaderColumns - 1, 100000) - 45
         Dim LastC As Integer = Columns - 1
-        While Not (LastC <= lclHeaderColumns Or TW < ColumnWidth(LastC))
+        While Not (LastC <= lclHeaderColumns Or TW < ColumnWidth(LastC) * lclZoom)
             TW = CInt(TW - (ColumnWidth(LastC) * lclZoom))
             LastC -= 1
         End While

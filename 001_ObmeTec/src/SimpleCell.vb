@@ -209,9 +209,9 @@ Partial Public Class SimpleCell
     Public Overridable ReadOnly Property toBitMap(ByVal G As Graphics) As Bitmap
         Get
             ' Bitmap rejects a zero width or height. Cells scaled to one pixel high or less take
-            ' the strip branch below.
+            ' the strip branch below; a width below one pixel is raised to 1.
             If (Me.Height * Me.Zoom) > 1.0# Then
-                Dim BM As New Bitmap(CInt(Me.Width * Me.Zoom), CInt(Me.Height * Me.Zoom), G)
+                Dim BM As New Bitmap(Math.Max(CInt(Me.Width * Me.Zoom), 1), CInt(Me.Height * Me.Zoom), G)
                 Dim G1 As Graphics = Graphics.FromImage(BM)
                 Dim BR As New Rectangle(0, 0, CInt(Me.Width * Me.Zoom), CInt(Me.Height * Me.Zoom))
                 ' Fill priority is: selected, then soft-selected, then the style's back colour.
@@ -223,9 +223,15 @@ Partial Public Class SimpleCell
                     G1.FillRectangle(Me.Style.BackColor, BR)
                 End If
                 ' The pen is inset, so the border stays inside the bitmap.
-                If Me.Style.BorderWidth > 0 Then G1.DrawRectangle(Me.Style.BorderPen, BR)
-                Dim F As Font = Me.Style.ZoomFont(Me.Zoom)
-                G1.DrawString(Me.FormattedText(Me.lclValue), F, Brushes.Black, BR, Me.Style.StringFormat)
+                If Me.Style.BorderWidth > 0 Then
+                    Using P As Pen = Me.Style.BorderPen
+                        G1.DrawRectangle(P, BR)
+                    End Using
+                End If
+                Using F As Font = Me.Style.ZoomFont(Me.Zoom)
+                    G1.DrawString(Me.FormattedText(Me.lclValue), F, Me.Style.ForeColor, BR, Me.Style.StringFormat)
+                End Using
+                G1.Dispose()
                 Return BM
             Else
                 Dim BM As Bitmap = Nothing
@@ -248,7 +254,12 @@ Partial Public Class SimpleCell
                 Else
                     G1.FillRectangle(Me.Style.BackColor, BR)
                 End If
-                If Me.Style.BorderWidth > 0 Then G1.DrawRectangle(Me.Style.BorderPen, BR)
+                If Me.Style.BorderWidth > 0 Then
+                    Using P As Pen = Me.Style.BorderPen
+                        G1.DrawRectangle(P, BR)
+                    End Using
+                End If
+                G1.Dispose()
                 Return BM
             End If
         End Get
@@ -260,6 +271,7 @@ Partial Public Class SimpleCell
         ' The bitmap is drawn at the unscaled Left and Top, so zoom enlarges the cell but does not
         ' move it.
         G.DrawImage(BM, Left, Top)
+        BM.Dispose()
     End Sub
 #End Region
 
