@@ -32,9 +32,14 @@ Public Class ExcelFunctionTests
     Public Sub TheQuerysImportOptionsAreUsed()
         Dim Cache As New RuleCacheManager
         Dim R As New Rule(New TestTranslator) With {.PlainText = "p = 1"}
-        Dim Query As New Expression("excel") With {.Parameters = New ParameterArray From {MakeBook, "Prices", "B2:B6", True, True, "Skip"}}
+        Dim Book As String = MakeBook()
+        Dim Plain As New Expression("excel", Book, "Prices", "B2:B6")
+        Dim Query As New Expression("excel") With {.Parameters = New ParameterArray From {Book, "Prices", "B2:B6", True, True, "Skip"}}
+        ' The same range read with the default options first is cached apart.
+        Cache.Query(Plain, R)
         Cache.Query(Query, R)
         Cache.Refresh(Nothing, False)
         Assert.Equal(New ParameterArray From {1.5, 2.5, 4.0, New Variable("abc+d")}, Cache.Query(Query, R))
+        Assert.Equal(5, Cache.Query(Plain, R).Count)
     End Sub
 End Class

@@ -210,4 +210,46 @@ Public Class RulesBaseTests
         Assert.Same(V2, GridColumnDefinition2.toLatest(V2))
         Assert.Null(RegistryFunctions.Read("SOFTWARE\NoSuchKeyForTests"))
     End Sub
+
+    <Fact>
+    Public Sub StylesCompareAndCopyByValue()
+        ' Unset names, formats and fonts compare without throwing.
+        Assert.Equal(New ColumnStyle, New ColumnStyle)
+        Assert.Null(New CellStyle().ToFormat)
+        Dim Named As New ColumnStyle With {.StyleName = "Body"}
+        Assert.Equal("Body", CObj(Named).ToString)
+        Dim Turned As New CellStyle With {.AxisRotate = True, .LeftBorder = 1, .TopBorder = 2, .RightBorder = 3, .BottomBorder = 4}
+        Assert.Equal(Turned, Turned.Clone)
+        Dim A As New CellStyle2, B As New CellStyle2
+        A.BorderAdd(RBBorder.DirectionEnum.Top, New RBLineStyle(1, Color.Red, 0, 0, 0))
+        B.BorderAdd(RBBorder.DirectionEnum.Top, New RBLineStyle(1, Color.Red, 0, 0, 0))
+        Assert.Equal(A, B)
+        B.BorderReplace(RBBorder.DirectionEnum.Top, New RBLineStyle(2, Color.Red, 0, 0, 0))
+        Assert.NotEqual(A, B)
+    End Sub
+
+    <Fact>
+    Public Sub BehavioursOfARuleAreReplacedAndDeletedTogether()
+        Dim Empty As New RulesBase
+        Empty.ReplaceRule(Guid.NewGuid, New Expression("+", 1.0, 2.0))
+        Dim First As Guid = Guid.NewGuid, Second As Guid = Guid.NewGuid
+        Dim RB As New RulesBase
+        RB.Add(New Expression("+", 1.0, 2.0), First)
+        RB.Add(New Expression("+", 3.0, 4.0), First)
+        RB.Add(New Expression("+", 5.0, 6.0), Second)
+        Dim Other As New Expression("-", 1.0, 2.0)
+        RB.ReplaceRule(First, Other)
+        Assert.Same(Other, RB(0))
+        Assert.Same(Other, RB(1))
+        RB.DeleteRule(First)
+        Assert.Equal(1, RB.Count)
+        Assert.Equal(Second, RB.SourceRule(0))
+    End Sub
+
+    <Fact>
+    Public Sub CacheItemsAndVariablesCopyAndHashByValue()
+        Dim Bare As New CacheDataItem With {.CacheKey = "k"}
+        Assert.Equal(Bare, Bare.Clone)
+        Assert.True(New HashSet(Of Variable) From {New Variable("a")}.Contains(New Variable("a")))
+    End Sub
 End Class

@@ -129,12 +129,14 @@ Public Class CacheDataItem
         iDataItem.cacheDataKey = Me.cacheDataKey
         ' Deep copy: the new array has the same length and each element is cloned, so changing
         ' an element in the copy leaves this item unchanged. The key string is shared, and
-        ' strings cannot be changed in place.
-        Dim iData(Me.cacheDataArray.Length - 1) As CacheDataItemValue
-        For lCount As Integer = 0 To iData.Length - 1
-            iData(lCount) = CType(Me.cacheDataArray(lCount).Clone, CacheDataItemValue)
-        Next
-        iDataItem.cacheDataArray = iData
+        ' strings cannot be changed in place. A null array stays null in the copy.
+        If Me.cacheDataArray IsNot Nothing Then
+            Dim iData(Me.cacheDataArray.Length - 1) As CacheDataItemValue
+            For lCount As Integer = 0 To iData.Length - 1
+                iData(lCount) = CType(Me.cacheDataArray(lCount).Clone, CacheDataItemValue)
+            Next
+            iDataItem.cacheDataArray = iData
+        End If
         Return iDataItem
     End Function
 #End Region

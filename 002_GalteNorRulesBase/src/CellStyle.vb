@@ -142,16 +142,17 @@ Public Class CellStyle
         ' from NumberFormat and DecimalPlaces. Color.Equals also compares how a colour was
         ' made, so Color.Black and Color.FromArgb(0, 0, 0) are not equal though they look the
         ' same. Font.Equals compares attributes such as family, size and style, so separately
-        ' created fonts with the same attributes match.
-        If Not (Me.lNumberFormat.Equals(target.lNumberFormat) AndAlso _
-            Me.lDateFormat.Equals(target.lDateFormat) AndAlso _
-            Me.lTextAlignment.Equals(target.lTextAlignment) AndAlso _
+        ' created fonts with the same attributes match. Shared String.Equals and Object.Equals
+        ' accept Nothing on either side, so unset strings and fonts match.
+        If Not (String.Equals(Me.lNumberFormat, target.lNumberFormat) AndAlso _
+            String.Equals(Me.lDateFormat, target.lDateFormat) AndAlso _
+            String.Equals(Me.lTextAlignment, target.lTextAlignment) AndAlso _
             Me.lTextIndent = target.lTextIndent AndAlso _
             Me.lDecimal = target.lDecimal AndAlso _
             Me.lBorders.Equals(target.lBorders) AndAlso _
             Me.lBackColor.Equals(target.lBackColor) AndAlso _
             Me.lForeColor.Equals(target.lForeColor) AndAlso _
-            Me.lFont.Equals(target.lFont)) Then
+            Object.Equals(Me.lFont, target.lFont)) Then
             Return False
         End If
 
@@ -180,6 +181,9 @@ Public Class CellStyle
     Public Overridable Function Clone() As Object Implements System.ICloneable.Clone
         Dim CS As New CellStyle
 
+        ' The flag is set first, so each side below is written through the same rotation it was
+        ' read through.
+        CS.AxisRotate = Me.lBorders.AxisRotate
         CS.BackColor = Me.lBackColor
         CS.BottomBorder = Me.lBorders.BottomBorder
         CS.DateFormat = Me.lDateFormat
@@ -191,7 +195,6 @@ Public Class CellStyle
         CS.RightBorder = Me.lBorders.RightBorder
         CS.TextAlignment = Me.lTextAlignment
         CS.TopBorder = Me.lBorders.TopBorder
-        CS.AxisRotate = Me.lBorders.AxisRotate
         Return CS
     End Function
 
@@ -330,8 +333,8 @@ Public Class CellStyle
             End If
             ' The trailing character decides: % selects the percent form, and anything else
             ' the plain one. For example, NumberFormat "0" with DecimalPlaces 3 returns
-            ' "0.000".
-            If Me.lNumberFormat.Chars(Me.lNumberFormat.Length - 1) = "%" Then
+            ' "0.000". With no NumberFormat there is nothing to build and Nothing is returned.
+            If Me.lNumberFormat IsNot Nothing AndAlso Me.lNumberFormat.Chars(Me.lNumberFormat.Length - 1) = "%" Then
                 Return lPercentageNumberFormatPlusDecimal
             Else
                 Return lNumberFormatPlusDecimal
@@ -438,11 +441,12 @@ Public Class CellStyle2
         End If
         ' Shared String.Equals accepts Nothing on either side, so two null formats or
         ' alignments match. The Color and Font comparisons behave as in CellStyle.Equals.
+        ' Borders are compared item by item, in order.
         If Not (String.Equals(Me.lNumberFormat, lOther.lNumberFormat) AndAlso _
             String.Equals(Me.lTextAlignment, lOther.lTextAlignment) AndAlso _
             Me.lTextIndent = lOther.lTextIndent AndAlso _
             Me.lDecimal = lOther.lDecimal AndAlso _
-            Me.lBorders.Equals(lOther.lBorders) AndAlso _
+            Me.lBorders.ToArray.SequenceEqual(lOther.lBorders.ToArray) AndAlso _
             Me.lBackColor.Equals(lOther.lBackColor) AndAlso _
             Me.lForeColor.Equals(lOther.lForeColor) AndAlso _
             Me.lFont.Equals(lOther.lFont)) Then
@@ -798,6 +802,17 @@ Public Class RBBorder
 
 #End Region
 
+#Region "Object Overrides"
+    ''' <summary>
+    ''' Equality override based on member values, not references
+    ''' </summary>
+    Public Overrides Function Equals(ByVal obj As Object) As Boolean
+        If obj Is Nothing OrElse Not (TypeOf obj Is RBBorder) Then Return False
+        Dim lOther As RBBorder = DirectCast(obj, RBBorder)
+        Return Me._Dir = lOther._Dir AndAlso Object.Equals(Me._LineStyle, lOther._LineStyle)
+    End Function
+#End Region
+
 #Region "Properties and Enumerations"
     ''' ---------------------------------------------------------------------------------------
     ''' <summary>
@@ -889,6 +904,19 @@ Public Class RBLineStyle
         EndIndent = _EndIndent
         Offset = _Offset
     End Sub
+#End Region
+
+#Region "Object Overrides"
+    ''' <summary>
+    ''' Equality override based on member values, not references
+    ''' </summary>
+    Public Overrides Function Equals(ByVal obj As Object) As Boolean
+        If obj Is Nothing OrElse Not (TypeOf obj Is RBLineStyle) Then Return False
+        Dim lOther As RBLineStyle = DirectCast(obj, RBLineStyle)
+        Return Me._StartIndent = lOther._StartIndent AndAlso Me._EndIndent = lOther._EndIndent AndAlso _
+            Me._TopBottomOffset = lOther._TopBottomOffset AndAlso Me._LineColor.Equals(lOther._LineColor) AndAlso _
+            Me._LineWidth = lOther._LineWidth
+    End Function
 #End Region
 
 #Region "Properties"
@@ -984,7 +1012,7 @@ Public Class ColumnStyle
             cs = DirectCast(obj, ColumnStyle)
         End If
 
-        If Not Me.StyleName.Equals(cs.StyleName) Then Return False
+        If Not String.Equals(Me.StyleName, cs.StyleName) Then Return False
         ' AxisRotate reads only the body style. The header and footer flags are still compared
         ' through CellStyle.Equals, which includes the border flag.
         If Me.AxisRotate <> cs.AxisRotate Then Return False
@@ -1059,11 +1087,9 @@ Public Class ColumnStyle
     End Property
 
 
-    Public ReadOnly Property ToString() As String
-        Get
-            Return Me.lStyleName
-        End Get
-    End Property
+    Public Overrides Function ToString() As String
+        Return Me.lStyleName
+    End Function
 
     ' Private Variables
     Private headStyle As New CellStyle
@@ -1163,11 +1189,9 @@ Public Class ColumnStyle2
         End Set
     End Property
 
-    Public ReadOnly Property ToString() As String
-        Get
-            Return Me.lStyleName
-        End Get
-    End Property
+    Public Overrides Function ToString() As String
+        Return Me.lStyleName
+    End Function
 
 #Region "Casting Methods"
     ''' ---------------------------------------------------------------------------------------

@@ -102,6 +102,8 @@ Public Class ExcelDataCache
             StartTransactionItem()
             singleQuery = True
         End If
+        ' The active workbook and sheet are shared, so one lookup at a time uses them.
+        Monitor.Enter(openExcelWorkbooks.SyncRoot)
         Try
             ' On any failure, including the FileNotFoundException for a missing file, the
             ' error is printed and an empty array is returned.
@@ -121,6 +123,8 @@ Public Class ExcelDataCache
             End If
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
+        Finally
+            Monitor.Exit(openExcelWorkbooks.SyncRoot)
         End Try
         If singleQuery Then
             ReleaseTransactionItem()
@@ -144,6 +148,7 @@ Public Class ExcelDataCache
         ' Excel is quit only if this cache started it, so a user's running instance stays
         ' open.
         If excelCache.instanceCreated Then excelCache.excelApp.Quit()
+        excelCache.instanceCreated = False
         excelCache.excelApp = Nothing
     End Sub
 

@@ -287,7 +287,7 @@ Public Class Rule
     SQLR = New SQLReader(SQLString, ExcelRange)
     CI = SQLR.CacheData
     If CI Is Nothing = False Then
-      Me.CachedDataArray(0) = CI
+      If Me.cachedItemList.Count = 0 Then Me.cachedItemList.Add(CI) Else Me.cachedItemList(0) = CI
     Else
       If SQLR.hasError Then
       End If

@@ -157,12 +157,12 @@ Public Class RulesBase
         Loop
 
         ' The loop can also end on the last index without a match, so the match is tested again.
-        ' Each call removes at most one behaviour.
-        If lclSrcRule.Count > 0 AndAlso CType(lclSrcRule.Item(i), Guid) = SrcRule Then
+        ' From the first match on, every behaviour of the block made from SrcRule is removed.
+        While i < lclSrcRule.Count AndAlso CType(lclSrcRule.Item(i), Guid) = SrcRule
             lclRB.RemoveAt(i)
             lclFired.RemoveAt(i)
             lclSrcRule.RemoveAt(i)
-        End If
+        End While
     End Sub
 
     ''' <summary>
@@ -177,15 +177,16 @@ Public Class RulesBase
     Public Sub ReplaceRule(ByVal SrcRule As Guid, ByVal ReplaceWith As Expression)
         Dim i As Long
 
-        ' Only the first behaviour from SrcRule is replaced, and its fired count and source rule
-        ' stay as they were. With no behaviours, reading Item(0) throws.
-        Do Until i >= lclRB.Count - 1 Or CType(lclSrcRule.Item(i), Guid) = SrcRule
+        ' Every behaviour of the block made from SrcRule is replaced, and their fired counts and
+        ' source rules stay as they were. With no behaviours nothing is read.
+        Do Until i >= lclRB.Count - 1 OrElse CType(lclSrcRule.Item(i), Guid) = SrcRule
             i = i + 1
         Loop
 
-        If CType(lclSrcRule.Item(i), Guid) = SrcRule Then
+        While i < lclSrcRule.Count AndAlso CType(lclSrcRule.Item(i), Guid) = SrcRule
             lclRB(i) = ReplaceWith
-        End If
+            i = i + 1
+        End While
     End Sub
 
     ''' <summary>

@@ -50,8 +50,8 @@ Public Class SGUnits
     Private Sub CreateDataArray()
 
 
-        ' ReDim gives 41 slots, indices 0 to 40, which the last entry (euro) fills.
-        ReDim Me.UnitList(40)
+        ' ReDim gives 40 slots, indices 0 to 39, which the last entry (euro) fills.
+        ReDim Me.UnitList(39)
 
         'Length
         UnitList(0) = New UnitDefn("millimeter", 304.8, UnitClassType.length)
@@ -81,33 +81,33 @@ Public Class SGUnits
         ' Time factors are 1 over the seconds in the unit. For example, hour is 1/3600.
         UnitList(17) = New UnitDefn("hour", 1 / 3600, UnitClassType.time)
         UnitList(18) = New UnitDefn("day", 1 / 86400, UnitClassType.time)
-        UnitList(20) = New UnitDefn("week", 1 / 604800, UnitClassType.time)
-        UnitList(21) = New UnitDefn("month", 1 / 2613600, UnitClassType.time)
-        UnitList(22) = New UnitDefn("quarter", 1 / 7884000, UnitClassType.time)
-        UnitList(23) = New UnitDefn("year", 1 / 31536000, UnitClassType.time)
-        UnitList(24) = New UnitDefn("decade", 1 / 315360000, UnitClassType.time)
-        UnitList(25) = New UnitDefn("century", 1 / 3153600000, UnitClassType.time)
-        UnitList(26) = New UnitDefn("millenium", 1 / 31536000000, UnitClassType.time)
+        UnitList(19) = New UnitDefn("week", 1 / 604800, UnitClassType.time)
+        UnitList(20) = New UnitDefn("month", 1 / 2613600, UnitClassType.time)
+        UnitList(21) = New UnitDefn("quarter", 1 / 7884000, UnitClassType.time)
+        UnitList(22) = New UnitDefn("year", 1 / 31536000, UnitClassType.time)
+        UnitList(23) = New UnitDefn("decade", 1 / 315360000, UnitClassType.time)
+        UnitList(24) = New UnitDefn("century", 1 / 3153600000, UnitClassType.time)
+        UnitList(25) = New UnitDefn("millenium", 1 / 31536000000, UnitClassType.time)
 
         'Area
-        UnitList(27) = New UnitDefn("acre", 0.00002295684, UnitClassType.area)
-        UnitList(28) = New UnitDefn("squarefoot", 1, UnitClassType.area)
-        UnitList(29) = New UnitDefn("squaremile", 1, UnitClassType.area)
+        UnitList(26) = New UnitDefn("acre", 0.00002295684, UnitClassType.area)
+        UnitList(27) = New UnitDefn("squarefoot", 1, UnitClassType.area)
+        UnitList(28) = New UnitDefn("squaremile", 1 / 27878400, UnitClassType.area)
 
         'volume    
-        UnitList(30) = New UnitDefn("milliliter", 946.353, UnitClassType.volume)
-        UnitList(31) = New UnitDefn("liter", 0.946353, UnitClassType.volume)
-        UnitList(32) = New UnitDefn("fluidounce", 32, UnitClassType.volume)
-        UnitList(33) = New UnitDefn("pint", 2, UnitClassType.volume)
-        UnitList(34) = New UnitDefn("quart", 1, UnitClassType.volume)
-        UnitList(35) = New UnitDefn("gallon", 1 / 4, UnitClassType.volume)
-        UnitList(36) = New UnitDefn("cubicfoot", 0.03342014, UnitClassType.volume)
+        UnitList(29) = New UnitDefn("milliliter", 946.353, UnitClassType.volume)
+        UnitList(30) = New UnitDefn("liter", 0.946353, UnitClassType.volume)
+        UnitList(31) = New UnitDefn("fluidounce", 32, UnitClassType.volume)
+        UnitList(32) = New UnitDefn("pint", 2, UnitClassType.volume)
+        UnitList(33) = New UnitDefn("quart", 1, UnitClassType.volume)
+        UnitList(34) = New UnitDefn("gallon", 1 / 4, UnitClassType.volume)
+        UnitList(35) = New UnitDefn("cubicfoot", 0.03342014, UnitClassType.volume)
 
         'monetary
-        UnitList(37) = New UnitDefn("dollar", 1, UnitClassType.monetary)
-        UnitList(38) = New UnitDefn("yen", -1, UnitClassType.monetary)
-        UnitList(39) = New UnitDefn("britishpound", -1, UnitClassType.monetary)
-        UnitList(40) = New UnitDefn("euro", -1, UnitClassType.monetary)
+        UnitList(36) = New UnitDefn("dollar", 1, UnitClassType.monetary)
+        UnitList(37) = New UnitDefn("yen", -1, UnitClassType.monetary)
+        UnitList(38) = New UnitDefn("britishpound", -1, UnitClassType.monetary)
+        UnitList(39) = New UnitDefn("euro", -1, UnitClassType.monetary)
 
     End Sub
 

@@ -121,7 +121,8 @@ Public Class SQLReader
     ''' Any failure is stored in lclEx and Nothing is returned instead of throwing.
     ''' </summary>
     Private Function ProcessSQLData(ByVal connStr As String, ByVal sqlStatement As String) As ParameterArray
-
+        ' An error from an earlier read is cleared, so a corrected query reads again.
+        lclEx = Nothing
         Try
 
 

@@ -63,6 +63,13 @@ Public Class Variable
         v = CType(obj, Variable)
         Return System.Object.Equals(VarText, v.VarText)
     End Function
+    ''' <summary>
+    ''' Follows Equals, so equal variables find each other as keys.
+    ''' </summary>
+    Public Overrides Function GetHashCode() As Integer
+        If VarText Is Nothing Then Return 0
+        Return VarText.GetHashCode
+    End Function
 
 
 End Class

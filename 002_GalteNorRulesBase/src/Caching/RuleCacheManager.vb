@@ -115,6 +115,8 @@ Namespace Caching
           flaggedQuery.TryGetValue(queries(i), requestingRules)
 
           Monitor.Exit(flaggedQuery)
+          ' The entry may have been removed since the keys were copied.
+          If requestingRules Is Nothing Then Continue For
 
           Dim key As String = funcObj.GenerateCacheKey(paramInfo)
           ' Only the first requesting rule's cache is checked. The new item is added to every
