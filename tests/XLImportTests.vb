@@ -32,6 +32,46 @@ Public Class XLImportTests
     End Sub
 
     <Fact>
+    Public Sub ReadsEveryCellAndFormulaFormOfACompactFile()
+        Dim F As XLFile = LoadData("Forms.xml")
+        Assert.False(F.hadErrors)
+        Dim S As XLSheet = F(0)
+        Assert.Equal("Straße Ärger Ωmega", S(1, 1).Data)
+        ' The cell after an empty self-closing one keeps its formula, and a - b + a its value.
+        Assert.Equal("((A2 - B2) + A2)", S(1, 3).DisplayFormula)
+        Assert.Equal("(if (A2 > 1) then <> else 5)", S(1, 4).DisplayFormula)
+        Assert.Equal("TODAY()", S(1, 5).DisplayFormula)
+        Assert.True(S(1, 6).hasError)
+        Assert.Equal({"Book.xlsx"}, F.ExternalFileNames.ToArray)
+        Dim FT As New FormulaTranslator
+        FT.TranslateExpression("=R1C1+R1C2")
+        Assert.Single(FT.ResultsStack)
+        Dim TA As New TokenArray
+        TA.Add(New Token("a"))
+        Assert.True(CType(TA, iToken).Equals(TA.Clone))
+    End Sub
+
+    <Fact>
+    Public Sub LoadsXmlFilesWhateverTheCaseOfTheirName()
+        Dim Upper As String = IO.Path.Combine(IO.Path.GetTempPath, "SSAForms.XML")
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "Forms.xml"), Upper, True)
+        Dim F As New XLFile With {.ErrorFile = IO.Path.Combine(IO.Path.GetTempPath, "SSATestErrors.log")}
+        Dim Other As New XLFile With {.ErrorFile = F.ErrorFile}
+        ' Any other file is logged, shown line by line, and leaves no sheets.
+        Dim Shown As New List(Of String)
+        Using W As New DialogWatcher(Sub(D)
+                                         Shown.AddRange(D.Controls.Find("ErrorText", True)(0).Text.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries))
+                                         D.Close()
+                                     End Sub)
+            F.Load(Upper, Upper)
+            Other.Load("Budget.txt", "Budget.txt")
+        End Using
+        Assert.Equal(1, F.SheetCount)
+        Assert.Equal(0, Other.SheetCount)
+        Assert.Equal({"Location: XLFile.Load", "Action: Invalid File Type", "File: "}, Shown)
+    End Sub
+
+    <Fact>
     Public Sub AuditsPrecedentsDependentsReferencesAndErrors()
         Dim F As XLFile = LoadData("Budget.xml")
         Dim S As XLSheet = F("Sheet1")

@@ -92,12 +92,12 @@ Public Class CommonFns
         'figure out first if the string contains an error value as posted by excel
         Dim str As String = Obj.ToString.Replace(" ", "")
         Select Case str
-            Case "#DIV/0!", "#REF!", "#VALUE!", "#NAME?", "#NUM!", "#N/A"
+            Case "#DIV/0!", "#REF!", "#VALUE!", "#NAME?", "#NUM!", "#N/A", "#NULL!"
                 Return True
         End Select
         ' The same codes are accepted without their leading #.
         Select Case str
-            Case "DIV/0!", "REF!", "VALUE!", "NAME?", "NUM!", "N/A"
+            Case "DIV/0!", "REF!", "VALUE!", "NAME?", "NUM!", "N/A", "NULL!"
                 Return True
         End Select
         Return False
@@ -107,7 +107,7 @@ Public Class CommonFns
         Dim PostNo As Integer = 0
         Dim SortNo As Integer = 1
         Do While PostNo < A.Count - 1
-            Do While SortNo < A.Count - 1
+            Do While SortNo < A.Count
                 If SortNo <> PostNo Then
                     If SortBefore(A(SortNo), A(PostNo)) Then
                         SwitchItems(PostNo, SortNo, A)
@@ -115,7 +115,8 @@ Public Class CommonFns
                 End If
                 SortNo = SortNo + 1
             Loop
-            SortNo = 1
+            ' The next position is compared only with the items after it.
+            SortNo = PostNo + 2
             PostNo = PostNo + 1
         Loop
     End Sub
@@ -125,14 +126,14 @@ Public Class CommonFns
             If TypeOf Obj2 Is XLCellRef Then
                 Dim C1 As XLCellRef = Obj1
                 Dim C2 As XLCellRef = Obj2
-                If C1.Sheet < C2.Sheet Then Return True
-                If C1.StartAddress.Column < C2.StartAddress.Column Then Return True
+                If C1.Sheet <> C2.Sheet Then Return C1.Sheet < C2.Sheet
+                If C1.StartAddress.Column <> C2.StartAddress.Column Then Return C1.StartAddress.Column < C2.StartAddress.Column
                 If C1.StartAddress.Row < C2.StartAddress.Row Then Return True
             ElseIf TypeOf Obj2 Is XLCell Then
                 Dim C1 As XLCellRef = Obj1
                 Dim C2 As XLCellRef = Obj2.tocellref
-                If C1.Sheet < C2.Sheet Then Return True
-                If C1.StartAddress.Column < C2.StartAddress.Column Then Return True
+                If C1.Sheet <> C2.Sheet Then Return C1.Sheet < C2.Sheet
+                If C1.StartAddress.Column <> C2.StartAddress.Column Then Return C1.StartAddress.Column < C2.StartAddress.Column
                 If C1.StartAddress.Row < C2.StartAddress.Row Then Return True
             End If
             Return False
@@ -140,14 +141,14 @@ Public Class CommonFns
             If TypeOf Obj2 Is XLCellRef Then
                 Dim C1 As XLCellRef = Obj1.toCellRef
                 Dim C2 As XLCellRef = Obj2
-                If C1.Sheet < C2.Sheet Then Return True
-                If C1.StartAddress.Column < C2.StartAddress.Column Then Return True
+                If C1.Sheet <> C2.Sheet Then Return C1.Sheet < C2.Sheet
+                If C1.StartAddress.Column <> C2.StartAddress.Column Then Return C1.StartAddress.Column < C2.StartAddress.Column
                 If C1.StartAddress.Row < C2.StartAddress.Row Then Return True
             ElseIf TypeOf Obj2 Is XLCell Then
                 Dim C1 As XLCell = Obj1
                 Dim C2 As XLCell = Obj2
-                If C1.ParentSheet.SheetName < C2.ParentSheet.SheetName Then Return True
-                If C1.Address.Column < C2.Address.Column Then Return True
+                If C1.ParentSheet.SheetName <> C2.ParentSheet.SheetName Then Return C1.ParentSheet.SheetName < C2.ParentSheet.SheetName
+                If C1.Address.Column <> C2.Address.Column Then Return C1.Address.Column < C2.Address.Column
                 If C1.Address.Row < C2.Address.Row Then Return True
             End If
             Return False

@@ -60,23 +60,22 @@ Public Class ErrorHandler
     ''' </summary>
     Public Sub Write()
         Try
-            ' Create an instance of StreamWriter to write text to a file.
-            Dim sw As New StreamWriter(lclLogFileName, True)
-            ' Add some text to the file.
-            sw.WriteLine(Location & ", " & Action & ", " & FileReference)
-
-            sw.Close()
+            ' Create an instance of StreamWriter to write text to a file; it is closed even when
+            ' the write fails.
+            Using sw As New StreamWriter(lclLogFileName, True)
+                ' Add some text to the file.
+                sw.WriteLine(Location & ", " & Action & ", " & FileReference)
+            End Using
         Catch ex As Exception
             Try
                 ' When the main log fails for any reason, SSAError.Log beside FileReference is
                 ' tried instead.
                 Dim ErrorFileLoc As String = System.IO.Path.GetDirectoryName(FileReference) + "\SSAError.Log"
                 ' Create an instance of StreamWriter to write text to a file.
-                Dim sw As New StreamWriter(ErrorFileLoc, True)
-                ' Add some text to the file.
-                sw.WriteLine(Location & ", " & Action & ", " & FileReference)
-
-                sw.Close()
+                Using sw As New StreamWriter(ErrorFileLoc, True)
+                    ' Add some text to the file.
+                    sw.WriteLine(Location & ", " & Action & ", " & FileReference)
+                End Using
             Catch ex2 As Exception
                 ' A message box is shown only when both log files fail.
                 Dim DisplayMsg As String = "The Error Log could not be created and returned this message: " & ex2.Message & vbCr
@@ -90,6 +89,7 @@ Public Class ErrorHandler
     Private Sub ShowDialogMessage()
         Dim dlgErrorForm As ErrorHandlerForm = New ErrorHandlerForm(Location, Action, FileReference)
         dlgErrorForm.ShowDialog()
+        dlgErrorForm.Dispose()
     End Sub
 
 

@@ -20,9 +20,9 @@ Public Class ErrorHandlerForm
         InitializeComponent()
 
         'build the structure of the string which is to be displayed in the textbox
-        Dim DisplayString As String = "Location: " & _Location & vbCr
-        DisplayString = DisplayString & "Action: " & _Action & vbCr
-        DisplayString = DisplayString & "File: " & _FileRef & vbCr
+        Dim DisplayString As String = "Location: " & _Location & vbCrLf
+        DisplayString = DisplayString & "Action: " & _Action & vbCrLf
+        DisplayString = DisplayString & "File: " & _FileRef & vbCrLf
 
         ' Add any initialization after the InitializeComponent() call.
         ErrorText.Text = DisplayString

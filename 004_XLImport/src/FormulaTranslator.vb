@@ -81,7 +81,8 @@ Public Class FormulaTranslator
             ' Null or empty input returns Nothing and leaves hadErrors False.
             If S = String.Empty Or S Is Nothing OrElse S = "" Then Return Nothing
             ' A lone "=" leaves an empty string whose Substring throws, so it ends in the catch
-            ' and comes back as text with hadErrors set.
+            ' and comes back as text with hadErrors set. Operators and ranges are already on
+            ' ResultsStack from ConvertObject, so only other results are added below.
             If S.Substring(0, 1) = "=" Then
                 Dim retVal As Object
                 Dim strExpr As String = S.Substring(1)
@@ -95,14 +96,14 @@ Public Class FormulaTranslator
                 End If
 
                 retVal = ConvertObject(ta)
-                lclResultsStack.Add(retVal)
+                If lclResultsStack.Count = 0 OrElse lclResultsStack(lclResultsStack.Count - 1) IsNot retVal Then lclResultsStack.Add(retVal)
                 Return retVal
             Else
                 ' Text without a leading "=" is still translated, e.g. "5" gives the Double 5.
                 Dim retVal As Object
                 Dim ta As iToken = toTokens(S)
                 retVal = ConvertObject(ta)
-                lclResultsStack.Add(retVal)
+                If lclResultsStack.Count = 0 OrElse lclResultsStack(lclResultsStack.Count - 1) IsNot retVal Then lclResultsStack.Add(retVal)
                 Return retVal
             End If
         Catch ex As Exception
@@ -153,8 +154,9 @@ Public Class FormulaTranslator
                 End If
 
             Next
+            ' A trailing empty slot follows a comma; empty brackets, as in TODAY(), give no items.
             If tb.Count = 0 Then
-                pa.Add(New SGNull)
+                If pa.Count > 0 Then pa.Add(New SGNull)
             Else
                 pa.Add(ConvertObject(tb))
             End If
@@ -241,23 +243,23 @@ Public Class FormulaTranslator
             Return retVal
         End If
 
-        ' Minus is tried before plus and divide before multiply, so those pairs decide which
-        ' operator ends up outermost.
-        If ta.patternMatch(MinusPattern, MinusRepeat) Then
-            Dim exp As New Expression("-")
-            exp.Parameters = ProcessParameters(ta, "~Expr~", MinusPattern, MinusRepeat)
-            retVal = exp
-        ElseIf ta.patternMatch(PlusPattern, PlusRepeat) Then
+        ' Plus is tried before minus and multiply before divide, so a run such as a - b + c splits
+        ' at the plus into (a - b) + c, and a / b * c into (a / b) * c, which keeps their values.
+        If ta.patternMatch(PlusPattern, PlusRepeat) Then
             Dim exp As New Expression("+")
             exp.Parameters = ProcessParameters(ta, "~Expr~", PlusPattern, PlusRepeat)
             retVal = exp
-        ElseIf ta.patternMatch(DivPattern, DivRepeat) Then
-            Dim exp As New Expression("/")
-            exp.Parameters = ProcessParameters(ta, "~Expr~", DivPattern, DivRepeat)
+        ElseIf ta.patternMatch(MinusPattern, MinusRepeat) Then
+            Dim exp As New Expression("-")
+            exp.Parameters = ProcessParameters(ta, "~Expr~", MinusPattern, MinusRepeat)
             retVal = exp
         ElseIf ta.patternMatch(MultPattern, MultRepeat) Then
             Dim exp As New Expression("*")
             exp.Parameters = ProcessParameters(ta, "~Expr~", MultPattern, MultRepeat)
+            retVal = exp
+        ElseIf ta.patternMatch(DivPattern, DivRepeat) Then
+            Dim exp As New Expression("/")
+            exp.Parameters = ProcessParameters(ta, "~Expr~", DivPattern, DivRepeat)
             retVal = exp
         ElseIf ta.patternMatch(PwrPattern, PwrRepeat) Then
             Dim exp As New Expression("^")
@@ -376,6 +378,8 @@ Public Class FormulaTranslator
             str = Obj.ToString
         End If
 
+        ' The empty token the tokenizer puts before a skipped argument stands for that argument.
+        If str = "" Then Return New SGNull
         ' Numbers are tested first so "1" is never read as a cell address. true and false are
         ' matched in any case.
         If IsNumeric(str) Then
@@ -721,6 +725,14 @@ Public Class FormulaTranslator
                     ret &= ta.Item(i).toString
                 Next
                 Return ret
+            ElseIf ta.Item(L - 1).Enclosure = "[]" Then
+                ' "[Book.xlsx]Sheet1": the group before the sheet holds the file name, and any
+                ' items before it are joined in front, as in the quoted form below.
+                Dim ret As String = ""
+                For i As Integer = 0 To L - 2
+                    ret &= ta.Item(i).toString
+                Next
+                Return ret & ta.Item(L - 1).toArray.toString.Trim("["c, "]"c)
             Else
                 Return ""
             End If
@@ -766,6 +778,9 @@ Public Class FormulaTranslator
                 Else
                     Return lastTok.toArray.toString
                 End If
+            ElseIf ta.Count > 1 AndAlso ta.Item(ta.Count - 2).Enclosure = "[]" Then
+                ' "[Book.xlsx]Sheet1": the sheet follows the file's group.
+                Return lastTok.toString
             Else
                 Return ta.toString
             End If
@@ -843,7 +858,8 @@ Public Class FormulaTranslator
                         i += 1
                     End If
                 Loop
-                ba.Append(toTokens(st))
+                ' An empty group such as () holds no tokens.
+                If st <> "" Then ba.Append(toTokens(st))
                 ' The enclosure is the opener plus the character that ended the scan. For
                 ' unbalanced input this is the last character read, so the group matches neither
                 ' "()" nor "{}".
@@ -863,7 +879,7 @@ Public Class FormulaTranslator
                 If rest.StartsWith("#DIV/0!") Or rest.StartsWith("#VALUE!") Then
                     T = S.Substring(i, 7)
                     i += 6
-                ElseIf rest.StartsWith("#NAME?") Then
+                ElseIf rest.StartsWith("#NAME?") Or rest.StartsWith("#NULL!") Then
                     T = S.Substring(i, 6)
                     i += 5
                 ElseIf rest.StartsWith("#REF!") Or rest.StartsWith("#NUM!") Then

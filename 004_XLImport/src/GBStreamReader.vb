@@ -33,13 +33,13 @@ Public Class GBStreamReader : Inherits StreamReader
     End Function
 
     ''' <summary>
-    ''' Only tab, LF, CR, 32 to 127 and 224 to 255 are kept. The values 128 to 223, everything above
-    ''' 255, and -1 at end of stream all fail, which is what lets the read loops exit.
+    ''' Only tab, LF, CR and 32 to &HFFFD, the characters XML allows, are kept. The other control
+    ''' characters, &HFFFE and &HFFFF, and -1 at end of stream all fail, which is what lets the read
+    ''' loops exit.
     ''' </summary>
     Private Function isValidChar(ByVal C As Integer) As Boolean
         Return (C = 9) Or (C = 10) Or (C = 13) Or
-            ((C >= AscW(" ")) And (C <= 127)) Or
-            ((C >= 224) And (C <= 255))
+            ((C >= AscW(" ")) And (C <= &HFFFD))
     End Function
 
     Public Overrides Function Read(ByVal buffer() As Char, ByVal index As Integer, ByVal count As Integer) As Integer
@@ -59,14 +59,14 @@ Public Class GBStreamReader : Inherits StreamReader
 
         ' Fewer than count characters are returned only when the stream ends.
         Dim n As Integer = 0
-        Do
+        Do While (n < count)
             Dim ch As Integer = Read()
             If (ch = -1) Then
                 Return n
             End If
             buffer(index + n) = ChrW(ch)
             n += 1
-        Loop While (n < count)
+        Loop
 
         Return n
     End Function

@@ -19,68 +19,69 @@ Public Class NewXMLReader
         XMLSettings.CheckCharacters = False
         ' A DOCTYPE is skipped instead of raising an exception.
         XMLSettings.DtdProcessing = DtdProcessing.Ignore
-        Dim Stream As New GBStreamReader(lclFileName)
-        Dim XR As XmlReader = XmlReader.Create(Stream, XMLSettings)
-        ' Everything before the Workbook element is passed over. Reaching the end without it means
-        ' the file is not a workbook.
-        Do Until XR.Name = "Workbook" Or XR.EOF
-            XR.Read()
-        Loop
-        If XR.EOF Then
-            Dim E As New ErrorHandler(ErrorFile, "XMLLoader.Workbook", "Invalid XML File", lclFileName, True)
-            HadErrors = True
-            Return Nothing
-        End If
-        Dim StoredString As String = ""
-        ' Nodes are handled one at a time by element name. Any name not listed, including
-        ' ExcelWorkbook and SupBook, is passed over.
-        While Not XR.EOF
-            Dim C As String = XR.Name
-            XR.Read()
-            Select Case XR.NodeType
+        ' Both are closed on every way out of Load, returns and errors alike.
+        Using Stream As New GBStreamReader(lclFileName), XR As XmlReader = XmlReader.Create(Stream, XMLSettings)
+            ' Everything before the Workbook element is passed over. Reaching the end without it means
+            ' the file is not a workbook.
+            Do Until XR.Name = "Workbook" Or XR.EOF
+                XR.Read()
+            Loop
+            If XR.EOF Then
+                Dim E As New ErrorHandler(ErrorFile, "XMLLoader.Workbook", "Invalid XML File", lclFileName, True)
+                HadErrors = True
+                Return Nothing
+            End If
+            Dim StoredString As String = ""
+            ' Nodes are handled one at a time by element name. Any name not listed, including
+            ' ExcelWorkbook and SupBook, is passed over.
+            While Not XR.EOF
+                Dim C As String = XR.Name
+                XR.Read()
+                Select Case XR.NodeType
 
-                Case XmlNodeType.Element
-                    Select Case XR.Name
-                        Case "Worksheet"
-                            Dim SN As String = XR.GetAttribute("ss:Name")
-                            ' ReadSubtree keeps LoadWorksheet inside this one Worksheet element.
-                            Dim WS As XMLWorksheet = LoadWorksheet(XR.ReadSubtree, SN)
-                            WB.Sheets.Add(WS)
+                    Case XmlNodeType.Element
+                        Select Case XR.Name
+                            Case "Worksheet"
+                                Dim SN As String = XR.GetAttribute("ss:Name")
+                                ' ReadSubtree keeps LoadWorksheet inside this one Worksheet element.
+                                Dim WS As XMLWorksheet = LoadWorksheet(XR.ReadSubtree, SN)
+                                WB.Sheets.Add(WS)
 
-                        Case "ExcelWorkbook"
+                            Case "ExcelWorkbook"
 
-                        Case "SupBook"
+                            Case "SupBook"
 
-                        Case "Names"
-                            Dim NR As System.Collections.ArrayList = LoadNamedRange(XR.ReadSubtree())
-                            WB.NamedRanges = NR
+                            Case "Names"
+                                Dim NR As System.Collections.ArrayList = LoadNamedRange(XR.ReadSubtree())
+                                WB.NamedRanges = NR
 
-                        Case "Styles"
-                            Dim Styles As System.Collections.ArrayList = LoadStyles(XR.ReadSubtree)
-                            WB.Styles = Styles
+                            Case "Styles"
+                                Dim Styles As System.Collections.ArrayList = LoadStyles(XR.ReadSubtree)
+                                WB.Styles = Styles
 
-                        Case "Author"
-                            XR.Read()
-                            WB.Author = XR.Value
+                            Case "Author"
+                                XR.Read()
+                                WB.Author = XR.Value
 
-                        Case "LastAuthor"
-                            XR.Read()
-                            WB.LastAuthor = XR.Value
+                            Case "LastAuthor"
+                                XR.Read()
+                                WB.LastAuthor = XR.Value
 
-                        Case "Created"
-                            XR.Read()
-                            ' Read moves to the text node holding the date. A value CDate cannot
-                            ' parse throws out of Load, because this loop has no handler.
-                            WB.Created = CDate(XR.Value)
+                            Case "Created"
+                                XR.Read()
+                                ' Read moves to the text node holding the date. A value CDate cannot
+                                ' parse throws out of Load, because this loop has no handler.
+                                WB.Created = CDate(XR.Value)
 
-                        Case "LastSaved"
-                            XR.Read()
-                            WB.LastSaved = CDate(XR.Value)
-                    End Select
-            End Select
+                            Case "LastSaved"
+                                XR.Read()
+                                WB.LastSaved = CDate(XR.Value)
+                        End Select
+                End Select
 
-        End While
-        Return WB
+            End While
+            Return WB
+        End Using
     End Function
 #End Region
     ''' <summary>
@@ -151,7 +152,6 @@ Public Class NewXMLReader
                             End If
                         End While
                 End Select
-                SubTree.Read()
             End While
         Catch EX As Exception
             Dim E As New ErrorHandler(ErrorFile, "XMLReader.Worksheet", EX.Message, Name, True)
@@ -185,12 +185,15 @@ Public Class NewXMLReader
                     End If
                     C.ColIndex = CellPtr
                     ' Moves to the Cell's first child, passing over an optional NamedCell. The
-                    ' Data element carries ss:Type, and its text node supplies Value.
-                    SubTree.Read()
-                    If SubTree.Name = "NamedCell" Then SubTree.Read()
-                    C.DataType = SubTree.GetAttribute("ss:Type")
-                    If C.DataType <> "" Then SubTree.Read()
-                    C.Value = CType(SubTree.Value, String)
+                    ' Data element carries ss:Type, and its text node supplies Value. A
+                    ' self-closing Cell has no child, so nothing more is read for it.
+                    If Not SubTree.IsEmptyElement Then
+                        SubTree.Read()
+                        If SubTree.Name = "NamedCell" Then SubTree.Read()
+                        C.DataType = SubTree.GetAttribute("ss:Type")
+                        If C.DataType <> "" Then SubTree.Read()
+                        C.Value = CType(SubTree.Value, String)
+                    End If
                     RetValue.Add(C)
                 Else
 

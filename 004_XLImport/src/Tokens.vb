@@ -283,7 +283,7 @@ Public Class TokenArray : Implements iToken
                 Dim o As TokenArray = DirectCast(T, TokenArray)
                 If o.Count <> lArray.Count Then Return False
                 For Ptr As Integer = 0 To lArray.Count - 1
-                    If Not lArray(Ptr).Equals(o.Item(Ptr)) Then Return False
+                    If Not CType(lArray(Ptr), iToken).Equals(o.Item(Ptr)) Then Return False
                 Next
                 Return True
             End If

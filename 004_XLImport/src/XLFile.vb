@@ -2,7 +2,7 @@ Imports System.IO
 Imports CommonClasses
 
 Public Class XLFile
-    Private lclsheets() As XLSheet
+    Private lclsheets() As XLSheet = {}
     Private FormTrans As New FormulaTranslator
     Private lclRangeNames As New ArrayList
     Private lclCreateUser As String = ""
@@ -28,8 +28,8 @@ Public Class XLFile
     Private lclhadErrors As Boolean = False
     Public Sub Load(ByVal _FileName As String, ByVal RealFileName As String)
         Dim extension As String = System.IO.Path.GetExtension(_FileName)
-        ' The extension test is case-sensitive, so ".XML" goes to the invalid file type branch.
-        If extension = ".xml" Then
+        ' The extension test ignores case, so ".XML" is read too.
+        If extension.ToLower = ".xml" Then
             Dim XMLRdr As New NewXMLReader
             XMLRdr.FileName = _FileName
             Dim WB As XMLWorkbook = XMLRdr.Load
