@@ -130,6 +130,9 @@ Public Class ProgramTests
             Assert.Equal("Comparing SSANewer.xlsx to SSAOlder.xlsx", F.Text)
             Assert.True(F.lclGRID.File("Sheet1")(2, 2).ConstantChanged)
             Assert.False(F.lclGRID.File("Sheet1")(3, 3).FormulaChanged)
+            ' An extension in capitals is a workbook too.
+            F.Drop(MakeBook("SSAUPPER.XLSX", 2))
+            Assert.Equal("Auditing SSAUPPER.XLSX", F.Text)
         End Using
     End Sub
 

@@ -75,8 +75,12 @@ Public Class QuateVan
         ' Write the file
         Dim fs As FileStream = New FileStream(FileName, FileMode.Create)
         Dim f As BinaryFormatter = New BinaryFormatter()
-        f.Serialize(fs, ps)
-        fs.Close()
+        ' The file is closed even when the write fails.
+        Try
+            f.Serialize(fs, ps)
+        Finally
+            fs.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' The binder matches this type's full name. Renaming or moving it makes existing files

@@ -94,6 +94,7 @@ Partial Public Class SSACell
                 ' Drawn after the alternate indicator, so change marks paint over it.
                 DrawChangeIndicators(R, A)
             end if
+            A.Dispose()
             return B
         End Get
     End Property
@@ -131,7 +132,7 @@ Partial Public Class SSACell
 
     Property OldValue As String
         Get
-            If XLCell Is Nothing Then Return False
+            If XLCell Is Nothing Then Return ""
             Return XLCell.OldFormula
         End Get
         Set(value As String)

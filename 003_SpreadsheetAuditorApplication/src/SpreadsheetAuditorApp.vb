@@ -780,7 +780,8 @@ Public Class SpreadsheetAuditorApp
     Private Function isValidExtension(ByVal _FileName As String) As Boolean
 
         ' GetExtension returns the extension with its leading dot, so "Book1.xlsm" gives ".xlsm".
-        Select Case System.IO.Path.GetExtension(_FileName)
+        ' The test ignores case, so "Book1.XLSX" is accepted too.
+        Select Case System.IO.Path.GetExtension(_FileName).ToLower
             Case ".xlsx", "xlsx", ".xlsb", "xlsb", ".xlsm", "xlsm", "xls", ".xls"
                 Return True
             Case Else
@@ -822,8 +823,12 @@ Public Class SpreadsheetAuditorApp
         xlBook = xlApp.Workbooks.Open(XLSFile, False, True)
         Dim wbIsProtected As Boolean = xlBook.ProtectStructure
         xlApp.DisplayAlerts = False
-        xlBook.SaveAs(xlFileName, Excel.XlFileFormat.xlXMLSpreadsheet)
-        xlBook.Close(False)
+        ' The workbook is closed even when the conversion fails.
+        Try
+            xlBook.SaveAs(xlFileName, Excel.XlFileFormat.xlXMLSpreadsheet)
+        Finally
+            xlBook.Close(False)
+        End Try
         xlApp.WindowState = Excel.XlWindowState.xlMinimized
 
         Return xlFileName
@@ -897,6 +902,7 @@ Public Class SpreadsheetAuditorApp
             rgsDate = lclAboutDlg.InstallDate
             SaveRegistrationInfo()
         End If
+        lclAboutDlg.Dispose()
 
     End Sub
 
