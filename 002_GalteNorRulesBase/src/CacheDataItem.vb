@@ -74,7 +74,7 @@ Public Class CacheDataItem
 
         ' The key is compared first with String.Equals, which is ordinal and case-sensitive.
         ' Items with different keys are never equal, whatever their data.
-        If Not cacheDataKey.Equals(lOther.cacheDataKey) Then
+        If Not String.Equals(cacheDataKey, lOther.cacheDataKey) Then
             Return False
         End If
 
@@ -133,7 +133,7 @@ Public Class CacheDataItem
         If Me.cacheDataArray IsNot Nothing Then
             Dim iData(Me.cacheDataArray.Length - 1) As CacheDataItemValue
             For lCount As Integer = 0 To iData.Length - 1
-                iData(lCount) = CType(Me.cacheDataArray(lCount).Clone, CacheDataItemValue)
+                If Me.cacheDataArray(lCount) IsNot Nothing Then iData(lCount) = CType(Me.cacheDataArray(lCount).Clone, CacheDataItemValue)
             Next
             iDataItem.cacheDataArray = iData
         End If

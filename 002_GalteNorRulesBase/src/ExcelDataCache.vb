@@ -68,12 +68,12 @@ Public Class ExcelDataCache
     ''' </summary>
     Public Shared Sub StartTransactionItem()
         ' The following code increments instance variable count
-        excelCache.transactionItemCount += 1
+        Interlocked.Increment(excelCache.transactionItemCount)
     End Sub
     Private Sub ReleaseTransactionItem()
         ' This code decrement instance variable count
         ' If we are back at zero, set the event to signal free hand
-        transactionItemCount -= 1
+        Interlocked.Decrement(transactionItemCount)
         ' The event lets EndTransaction stop waiting once every outstanding item has been
         ' released.
         If (transactionItemCount <= 0) Then
@@ -104,10 +104,11 @@ Public Class ExcelDataCache
         End If
         ' The active workbook and sheet are shared, so one lookup at a time uses them.
         Monitor.Enter(openExcelWorkbooks.SyncRoot)
+        Dim excelWasAlreadyOpen As Boolean = True
         Try
             ' On any failure, including the FileNotFoundException for a missing file, the
             ' error is printed and an empty array is returned.
-            Dim excelWasAlreadyOpen As Boolean = LoadExcelFile(fileName)
+            excelWasAlreadyOpen = LoadExcelFile(fileName)
             excelCache.excelApp.Worksheets(sheetName).Activate()
             Dim tempRange = excelCache.excelApp.ActiveSheet.Range(range)
             retArray = ProcessRange(tempRange, 1, True, translator, options)
@@ -123,6 +124,8 @@ Public Class ExcelDataCache
             End If
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
+            ' A workbook opened for this lookup is not left open when its sheet or range fails.
+            If Not excelWasAlreadyOpen Then excelCache.excelApp.ActiveWorkbook.Close()
         Finally
             Monitor.Exit(openExcelWorkbooks.SyncRoot)
         End Try

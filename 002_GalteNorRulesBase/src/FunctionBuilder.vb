@@ -457,7 +457,7 @@ Public Class FunctionBuilder
             "npv(<rate>,<CashFlowArray>[,<DateArray>])", "Net present value of CashFlowArray at Rate based on DateArray"))
 
         FList.Add( _
-            MakeFnRecord(FunctionList.pct, QuickList("pct", "percentage", "pcercent"), _
+            MakeFnRecord(FunctionList.pct, QuickList("pct", "percentage", "percent"), _
             "pct(Array[,IncludeList])", "Each item as Percent of total"))
 
         FList.Add( _

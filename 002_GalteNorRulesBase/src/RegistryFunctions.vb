@@ -9,7 +9,8 @@ Public Class RegistryFunctions
     key = Microsoft.Win32.Registry.LocalMachine
     Dim io As Microsoft.Win32.RegistryKey = key.OpenSubKey(keyName)
     If io Is Nothing Then Return Nothing
-    Return CStr(io.GetValue(keyName.ToUpper))
+    Read = CStr(io.GetValue(keyName.ToUpper))
+    io.Close()
   End Function
 
   Public Shared Function Write(ByVal KeyName As String, ByVal Value As Object) As Boolean

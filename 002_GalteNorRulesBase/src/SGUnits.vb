@@ -82,7 +82,7 @@ Public Class SGUnits
         UnitList(17) = New UnitDefn("hour", 1 / 3600, UnitClassType.time)
         UnitList(18) = New UnitDefn("day", 1 / 86400, UnitClassType.time)
         UnitList(19) = New UnitDefn("week", 1 / 604800, UnitClassType.time)
-        UnitList(20) = New UnitDefn("month", 1 / 2613600, UnitClassType.time)
+        UnitList(20) = New UnitDefn("month", 1 / 2628000, UnitClassType.time)
         UnitList(21) = New UnitDefn("quarter", 1 / 7884000, UnitClassType.time)
         UnitList(22) = New UnitDefn("year", 1 / 31536000, UnitClassType.time)
         UnitList(23) = New UnitDefn("decade", 1 / 315360000, UnitClassType.time)

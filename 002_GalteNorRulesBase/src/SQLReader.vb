@@ -142,6 +142,8 @@ Public Class SQLReader
                 Dim Pary As ParameterArray
                 Dim tbl As New DataTable
                 DtA.Fill(tbl)
+                DtA.Dispose()
+                Cmd.Dispose()
 
                 Pary = FillArrayfromTable(tbl)
 
@@ -166,6 +168,9 @@ Public Class SQLReader
                 lclEx = exA
                 Return Nothing
 
+            Finally
+                ' Any other failure, such as a value that cannot be converted, closes it too.
+                Conn.Dispose()
             End Try
 
 
@@ -207,15 +212,15 @@ Public Class SQLReader
                 End If
 
 
-                If TypeOf (X) Is System.Data.SqlTypes.SqlDecimal Or TypeOf (X) Is System.Data.SqlTypes.SqlInt16 Or TypeOf (X) Is System.Data.SqlTypes.SqlInt32 Or TypeOf (X) Is System.Data.SqlTypes.SqlInt64 Or TypeOf (X) Is Int16 Or TypeOf (X) Is Int64 Or TypeOf (X) Is Decimal Or TypeOf (X) Is Int32 Or TypeOf (X) Is Short Or TypeOf (X) Is System.Int32 Or TypeOf (X) Is Long Then
-                    ' Integer and decimal kinds are stored as Long; a Decimal is rounded to even,
-                    ' so 2.5 becomes 2.
+                If TypeOf (X) Is System.Data.SqlTypes.SqlInt16 Or TypeOf (X) Is System.Data.SqlTypes.SqlInt32 Or TypeOf (X) Is System.Data.SqlTypes.SqlInt64 Or TypeOf (X) Is Int16 Or TypeOf (X) Is Int64 Or TypeOf (X) Is Int32 Or TypeOf (X) Is Short Or TypeOf (X) Is System.Int32 Or TypeOf (X) Is Long Then
+                    ' Integer kinds are stored as Long.
                     Dim LngA As Long = CType(X, Long)
 
                     A.Add(LngA)
 
 
-                ElseIf TypeOf (X) Is System.Data.SqlTypes.SqlDouble Or TypeOf (X) Is System.Data.SqlTypes.SqlMoney Or TypeOf (X) Is System.Data.SqlTypes.SqlSingle Or TypeOf (X) Is Double Or TypeOf (X) Is Single Then
+                ElseIf TypeOf (X) Is System.Data.SqlTypes.SqlDouble Or TypeOf (X) Is System.Data.SqlTypes.SqlMoney Or TypeOf (X) Is System.Data.SqlTypes.SqlSingle Or TypeOf (X) Is Double Or TypeOf (X) Is Single Or TypeOf (X) Is System.Data.SqlTypes.SqlDecimal Or TypeOf (X) Is Decimal Then
+                    ' Decimal and currency kinds keep their fractions as Double.
                     Dim dblA As Double = CType(X, Double)
 
                     A.Add(dblA)

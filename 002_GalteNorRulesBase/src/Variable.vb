@@ -30,7 +30,7 @@ Public Class Variable
     End Property
 
     Public Overrides Function ToString() As String
-        Return VarText.ToString
+        Return If(VarText, String.Empty)
     End Function
 
     ''' <summary>

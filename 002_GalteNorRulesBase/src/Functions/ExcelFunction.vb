@@ -32,12 +32,13 @@ Namespace Functions
 
         ''' <summary>
         ''' The options are part of the key, so the same file, sheet and range read with other
-        ''' options are cached apart. For example, "a.xls", "S", "A1:A3" with the zeroed default
-        ''' gives "a.xlsSA1:A3FalseFalseImportAsIs".
+        ''' options are cached apart. The parts are written as a reference, so no two requests
+        ''' share a key. For example, "a.xls", "S", "A1:A3" with the zeroed default gives
+        ''' "[a.xls]S!A1:A3|FalseFalseImportAsIs".
         ''' </summary>
         Public Function GenerateCacheKey(ByVal param As IRuleFunctionParameterInfo) As String Implements IRuleFunction.GenerateCacheKey
             Dim options As ExcelDataCache.ImportOptions = CType(param(3), ExcelDataCache.ImportOptions)
-            Return CStr(param(0)) + CStr(param(1)) + CStr(param(2)) + CStr(options.ReplaceOperators) + CStr(options.TreatStringCellsAsVariables) + options.BlankCellProcessing.ToString
+            Return "[" + CStr(param(0)) + "]" + CStr(param(1)) + "!" + CStr(param(2)) + "|" + CStr(options.ReplaceOperators) + CStr(options.TreatStringCellsAsVariables) + options.BlankCellProcessing.ToString
         End Function
 
         Public ReadOnly Property Name() As String Implements IRuleFunction.Name
