@@ -716,8 +716,8 @@ Public Class FormulaTranslator
             ' A single item cannot hold both a file and a sheet.
             If L = 0 Then Return String.Empty 'got to have at least 2 tokens... or else.
             Dim t0 As iToken = ta.Item(L)
-            ' File text is produced only when the last item is a [] group. The items before it are
-            ' joined with no separator.
+            ' File text is produced when the last item, or the one before the sheet, is a [] group.
+            ' The items before it are joined with no separator.
             If t0.Enclosure = "[]" Then
                 Dim ret As String = ""
                 'create a string
