@@ -77,6 +77,8 @@ Public Class XLImportTests
         Dim S As XLSheet = F("Sheet1")
         Assert.Equal({"A1:A2"}, Refs(S(3, 1).Precedents))
         Assert.Equal({"A1", "A2"}, Refs(CommonFns.UnCollapsePrecedents(S(3, 1).Precedents)))
+        ' A range from an absolute start to a relative end, as $A$1:A2, holds the cells between.
+        Assert.Equal({"A1", "A2"}, Refs(CommonFns.UnCollapsePrecedents(LoadData("Forms.xml")(0)(2, 3).Precedents)))
         Assert.Equal({"C1", "A3", "B3"}, Refs(S(1, 1).Dependents))
         Assert.True(S(3, 2).hasExternalSheetRef)
         Assert.False(S(3, 2).hasExternalFileRef)

@@ -350,14 +350,16 @@ Public Class XLCellRef
                 End If
                 ' Nothing entries are kept, so the list count always equals the number of
                 ' positions walked. Whole columns are walked column by column. Whole rows and
-                ' rectangles are walked row by row.
+                ' rectangles are walked row by row, between the absolute start and end, so a
+                ' range such as $A$1:A3 is walked whatever its relative flags.
+                Dim AbsStart As XLAddress = StartAddress.toAbsoluteAddress(FCell)
+                Dim AbsEnd As XLAddress = EndAddress.toAbsoluteAddress(FCell)
                 Dim ColList As New ArrayList
                 If isWholeColumn Then
-                    For Col As Integer = StartAddress.Column To EndAddress.Column
-                        ' A whole column spans rows 1 to FSheet.Rows. Every generated address
-                        ' reuses the start address's relative flags.
+                    For Col As Integer = AbsStart.Column To AbsEnd.Column
+                        ' A whole column spans rows 1 to FSheet.Rows.
                         For Row As Integer = 1 To FSheet.Rows
-                            Dim MyAddress As XLAddress = New XLAddress(Row, StartAddress.RelativeRow, Col, StartAddress.RelativeColumn)
+                            Dim MyAddress As XLAddress = New XLAddress(Row, False, Col, False)
                             newAddress = MyAddress.toAbsoluteAddress(FCell)
                             Dim LclCell As XLCell = FSheet.Cell(newAddress.Row, newAddress.Column)
                             If LclCell Is Nothing Then
@@ -369,10 +371,10 @@ Public Class XLCellRef
                         Next
                     Next
                 ElseIf isWholeRow Then
-                    For Row As Integer = StartAddress.Row To EndAddress.Row
+                    For Row As Integer = AbsStart.Row To AbsEnd.Row
                         ' A whole row spans columns 1 to FSheet.Columns.
                         For Column As Integer = 1 To FSheet.Columns
-                            Dim MyAddress As XLAddress = New XLAddress(Row, StartAddress.RelativeRow, Column, StartAddress.RelativeColumn)
+                            Dim MyAddress As XLAddress = New XLAddress(Row, False, Column, False)
                             newAddress = MyAddress.toAbsoluteAddress(FCell)
                             Dim LclCell As XLCell = FSheet.Cell(newAddress.Row, newAddress.Column)
                             If LclCell Is Nothing Then
@@ -385,9 +387,9 @@ Public Class XLCellRef
                     Next
 
                 Else
-                    For Row As Integer = StartAddress.Row To EndAddress.Row
-                        For Column As Integer = StartAddress.Column To EndAddress.Column
-                            Dim MyAddress As XLAddress = New XLAddress(Row, StartAddress.RelativeRow, Column, StartAddress.RelativeColumn)
+                    For Row As Integer = AbsStart.Row To AbsEnd.Row
+                        For Column As Integer = AbsStart.Column To AbsEnd.Column
+                            Dim MyAddress As XLAddress = New XLAddress(Row, False, Column, False)
                             newAddress = MyAddress.toAbsoluteAddress(FCell)
                             Dim LclCell As XLCell = FSheet.Cell(newAddress.Row, newAddress.Column)
                             If LclCell Is Nothing Then
