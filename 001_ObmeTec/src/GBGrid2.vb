@@ -143,7 +143,6 @@ Partial Public Class GBGrid2
                 ' Parent is set on the stored value, so the value must not be Nothing.
                 lclCells(_Row, _Column).Parent = Me
             End If
-            Return
         End Set
     End Property
 
@@ -243,8 +242,7 @@ Partial Public Class GBGrid2
 
     ReadOnly Property toRectangle
         Get
-            Dim TmpR As New Rectangle(Left, Top, Width, Height)
-            Return TmpR
+            Return New Rectangle(Left, Top, Width, Height)
         End Get
     End Property
 
@@ -691,9 +689,7 @@ Partial Public Class GBGrid2
                 If P2.X > Right Then P2.X = Right
                 If P2.Y > Bottom Then P2.Y = Bottom
             End If
-            Dim Si As New Size(P2.X - P1.X, P2.Y - P1.Y)
-            Dim TmpR As New Rectangle(P1, Si)
-            Return TmpR
+            Return New Rectangle(P1, New Size(P2.X - P1.X, P2.Y - P1.Y))
         End Get
     End Property
 
@@ -751,9 +747,7 @@ Partial Public Class GBGrid2
     End Sub
 
     Sub Alt_DrawLine_WholeRow(ByVal _Row As Integer, ByVal DPen As Pen, ByVal G As Graphics)
-        Dim W As Integer
         Dim R As Integer = CalculateHeight(lclTopRow, _Row - 1) + CalculateHeight(0, lclHeaderRows - 1) + lclTitleCell.Height
-        W = CalculateWidth(0, lclHeaderColumns - 1)
         ' Spans the full grid Width, not only the width of the cells.
         G.DrawLine(DPen, 0, R, Width, R)
     End Sub

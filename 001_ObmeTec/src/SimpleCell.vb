@@ -153,8 +153,7 @@ Partial Public Class SimpleCell
         Get
             ' Only the size is scaled; the position is not. CInt rounds half to even, so Height 25
             ' at Zoom 0.5 gives 12.
-            Dim R As New System.Drawing.Rectangle(Left, Top, CInt(Width * Zoom), CInt(Height * Zoom))
-            Return R
+            Return New System.Drawing.Rectangle(Left, Top, CInt(Width * Zoom), CInt(Height * Zoom))
         End Get
     End Property
     Public Overridable ReadOnly Property Clone() As iCell Implements iCell.Clone

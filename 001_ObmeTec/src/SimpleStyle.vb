@@ -15,7 +15,7 @@ Public Class SimpleStyle
     Dim lclBold As Boolean = False
     Dim lclUnderline As Boolean = False
     Dim lclSize As Single = 8
-    Dim lclAlignment As New StringFormat
+    Dim lclStringFormat As New StringFormat
     Dim lclNumberFormat As String = "#,##0.00"
 #End Region
 
@@ -23,7 +23,7 @@ Public Class SimpleStyle
 #Region "Constructors"
 
     Public Sub New()
-        ' Field initialisers run before this body, so lclAlignment already exists. The defaults
+        ' Field initialisers run before this body, so lclStringFormat already exists. The defaults
         ' are vertically centred, left-aligned and untrimmed text.
         StringFormat.LineAlignment = StringAlignment.Center
         StringFormat.Alignment = StringAlignment.Near
@@ -87,10 +87,10 @@ Public Class SimpleStyle
     End Property
     Public Property StringFormat() As System.Drawing.StringFormat Implements iStyle.StringFormat
         Get
-            Return lclAlignment
+            Return lclStringFormat
         End Get
         Set(ByVal value As System.Drawing.StringFormat)
-            lclAlignment = value
+            lclStringFormat = value
         End Set
     End Property
     Public Property NumberFormat() As String Implements iStyle.NumberFormat
