@@ -98,11 +98,11 @@ Public Class CacheDataItemValue
     ''' </summary>
     ''' ---------------------------------------------------------------------------------------
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim iCIValue As Object = New CacheDataItemValue
+        Dim iCIValue As New CacheDataItemValue
         ' A null list stays null in the copy instead of becoming empty, so the copy still
         ' compares equal under Equals.
         If Me.valueDataArray IsNot Nothing Then
-            DirectCast(iCIValue, CacheDataItemValue).valueDataArray = DirectCast(Me.valueDataArray.Clone, ParameterArray)
+            iCIValue.valueDataArray = DirectCast(Me.valueDataArray.Clone, ParameterArray)
         End If
         Return iCIValue
     End Function

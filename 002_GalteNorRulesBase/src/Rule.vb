@@ -42,11 +42,11 @@ Public Class Rule
 
   Public Property PlainText() As String
     Get
-      Return ruleplaintext
+      Return rulePlainText
     End Get
     Set(ByVal value As String)
-      ruleplaintext = value
-      ruletimestamp = Date.Now
+      rulePlainText = value
+      ruleTimestamp = Date.Now
       Me.doTranslate = True
       RaiseEvent RuleModified(Me)
     End Set
@@ -75,32 +75,32 @@ Public Class Rule
 
   Public Property Indent() As Integer
     Get
-      Return ruleindent
+      Return ruleIndent
     End Get
     Set(ByVal value As Integer)
-      ruleindent = value
-      ruletimestamp = Date.Now
+      ruleIndent = value
+      ruleTimestamp = Date.Now
       RaiseEvent RuleModified(Me)
     End Set
   End Property
 
   Public Property Comment() As String
     Get
-      Return rulecomment
+      Return ruleComment
     End Get
     Set(ByVal value As String)
-      rulecomment = value
-      ruletimestamp = Date.Now
+      ruleComment = value
+      ruleTimestamp = Date.Now
       RaiseEvent RuleModified(Me)
     End Set
   End Property
 
   Public Property ModifiedDate() As Date
     Get
-      Return ruletimestamp
+      Return ruleTimestamp
     End Get
     Set(ByVal value As Date)
-      ruletimestamp = value
+      ruleTimestamp = value
       RaiseEvent RuleModified(Me)
     End Set
   End Property
@@ -276,15 +276,11 @@ Public Class Rule
   End Sub
   Private Sub AlternateRefreshSQL(ByVal RExpr As Expression)
     'Speed-up work-around stand-in for the problem that we don't know what the cache key will be.
-    Dim io As Object
-    Dim SQLString, ExcelRange As Object
-    io = RExpr.Parameters.Item(0)
-    SQLString = io
-    io = RExpr.Parameters.Item(1)
-    ExcelRange = io
+    Dim ConnectionString As Object = RExpr.Parameters.Item(0)
+    Dim SQLString As Object = RExpr.Parameters.Item(1)
     Dim CI As CacheDataItem
     Dim SQLR As SQLReader
-    SQLR = New SQLReader(SQLString, ExcelRange)
+    SQLR = New SQLReader(ConnectionString, SQLString)
     CI = SQLR.CacheData
     If CI Is Nothing = False Then
       If Me.cachedItemList.Count = 0 Then Me.cachedItemList.Add(CI) Else Me.cachedItemList(0) = CI

@@ -592,7 +592,6 @@ Public Class RuleSet
     ''' Rules restored here are not connected to RuleModified until ConnectRuleEvents is called.
     ''' </summary>
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
-        ruleObjectList = ArrayList.Synchronized(New ArrayList(50))
         ruleObjectList = ArrayList.Synchronized(info.GetValue("ruleObjectList", GetType(ArrayList)))
     End Sub
 

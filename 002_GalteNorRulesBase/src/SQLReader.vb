@@ -71,10 +71,9 @@ Public Class SQLReader
 
             ' False when the result is Nothing, such as for a query that returns no columns.
             If TypeOf array Is ParameterArray Then
-                Dim par As ParameterArray = CType(array, ParameterArray)
                 ReDim values(0)
                 values(0) = New CacheDataItemValue
-                values(0).ValueArray = par
+                values(0).ValueArray = array
                 Dim S As CacheDataItem = New CacheDataItem
 
                 S.CacheKey = CacheKey
