@@ -51,7 +51,7 @@ Partial Public Class SSACell
 
     Public ReadOnly Property hasExternalFileReference As Boolean
         Get
-            If XLCell Is Nothing then Return False
+            If XLCell Is Nothing Then Return False
             Return XLCell.hasExternalFileRef
         End Get
     End Property
@@ -59,7 +59,7 @@ Partial Public Class SSACell
 
     Public ReadOnly Property hasExternalSheetReference As Boolean
         Get
-            If XLCell Is Nothing then Return False
+            If XLCell Is Nothing Then Return False
             Return XLCell.hasExternalSheetRef
         End Get
     End Property
@@ -78,7 +78,7 @@ Partial Public Class SSACell
             If isSelected Then
                 Style.BackColor = Brushes.SlateBlue
             ElseIf isSimilar Then
-                Style.BackColor = Brushes.SkyBlue 
+                Style.BackColor = Brushes.SkyBlue
             Else
                 Style.BackColor = Parent.DfltCellStyle.BackColor
             End If
@@ -89,13 +89,13 @@ Partial Public Class SSACell
             ' Indicators are skipped for bitmaps one pixel tall or less.
             If B.Height > 1 Then
                 ' Sized in zoomed pixels, e.g. a Width of 64 at Zoom 2 gives 128.
-                Dim R As Rectangle  = New Rectangle(0, 0, Width * Zoom, Height * Zoom)
-                DrawAlternateCellIndicator( R, A)
+                Dim R As Rectangle = New Rectangle(0, 0, Width * Zoom, Height * Zoom)
+                DrawAlternateCellIndicator(R, A)
                 ' Drawn after the alternate indicator, so change marks paint over it.
                 DrawChangeIndicators(R, A)
-            end if
+            End If
             A.Dispose()
-            return B
+            Return B
         End Get
     End Property
 
@@ -106,7 +106,7 @@ Partial Public Class SSACell
         End Get
         Set(value As Boolean)
             ' With no XLCell attached, setting a flag does nothing and the value is lost.
-            If XLCell IsNot nothing Then XLCell.isSimilar = value
+            If XLCell IsNot Nothing Then XLCell.isSimilar = value
         End Set
     End Property
 
@@ -116,7 +116,7 @@ Partial Public Class SSACell
             Return XLCell.FormulaChanged
         End Get
         Set(value As Boolean)
-            If XLCell IsNot nothing Then XLCell.FormulaChanged = value
+            If XLCell IsNot Nothing Then XLCell.FormulaChanged = value
         End Set
     End Property
 
@@ -126,7 +126,7 @@ Partial Public Class SSACell
             Return XLCell.ConstantChanged
         End Get
         Set(value As Boolean)
-            If XLCell IsNot nothing Then XLCell.ConstantChanged = value
+            If XLCell IsNot Nothing Then XLCell.ConstantChanged = value
         End Set
     End Property
 
@@ -136,7 +136,7 @@ Partial Public Class SSACell
             Return XLCell.OldFormula
         End Get
         Set(value As String)
-            If XLCell IsNot nothing Then XLCell.OldFormula = value
+            If XLCell IsNot Nothing Then XLCell.OldFormula = value
         End Set
     End Property
 End Class

@@ -689,7 +689,7 @@ Public Class SpreadsheetAuditorApp
                 .WindowTop = Me.Top
                 .WindowHeight = Me.Height
                 .WindowWidth = Me.Width
-                .WindowMaximized = CBool(Me.WindowState = FormWindowState.Maximized)
+                .WindowMaximized = (Me.WindowState = FormWindowState.Maximized)
             End With
         End If
 
@@ -821,8 +821,6 @@ Public Class SpreadsheetAuditorApp
         ' source file is never written. DisplayAlerts is False so that SaveAs overwrites without a
         ' prompt.
         xlBook = xlApp.Workbooks.Open(XLSFile, False, True)
-        Dim wbIsProtected As Boolean = xlBook.ProtectStructure
-        xlApp.DisplayAlerts = False
         ' The workbook is closed even when the conversion fails.
         Try
             xlBook.SaveAs(xlFileName, Excel.XlFileFormat.xlXMLSpreadsheet)

@@ -36,12 +36,6 @@ Public Class Workbook
         End Get
     End Property
 
-    Public ReadOnly Property ProtectStructure As Boolean
-        Get
-            Return lclBook.LockStructure
-        End Get
-    End Property
-
     Public Sub Activate()
         lclApplication.ActiveWorkbookValue = Me
     End Sub
