@@ -80,7 +80,7 @@ Public Class ErrorHandler
                 ' A message box is shown only when both log files fail.
                 Dim DisplayMsg As String = "The Error Log could not be created and returned this message: " & ex2.Message & vbCr
                 DisplayMsg = DisplayMsg & "Original Error: " & Location & "," & Action & "," & FileReference
-                Dim MsgResult As MsgBoxResult = MsgBox(DisplayMsg, MsgBoxStyle.Critical, "Auditor Error")
+                MsgBox(DisplayMsg, MsgBoxStyle.Critical, "Auditor Error")
             End Try
         End Try
 

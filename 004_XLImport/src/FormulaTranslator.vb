@@ -827,12 +827,10 @@ Public Class FormulaTranslator
     Private Function toTokens(ByVal S As String) As iToken
 
         Dim ta As New TokenArray
-        Dim inString As Boolean = False
         'Convert S to array of Tokens based on separators.
 
         Dim T As String = ""
         Dim i As Integer = 0
-        Dim inError As Boolean = False
         Do While i <= S.Length - 1
             Dim C As Char = S.Chars(i)
             If isEnclosure(C) Then

@@ -31,11 +31,9 @@ Public Class NewXMLReader
                 HadErrors = True
                 Return Nothing
             End If
-            Dim StoredString As String = ""
             ' Nodes are handled one at a time by element name. Any name not listed, including
             ' ExcelWorkbook and SupBook, is passed over.
             While Not XR.EOF
-                Dim C As String = XR.Name
                 XR.Read()
                 Select Case XR.NodeType
 
@@ -101,8 +99,6 @@ Public Class NewXMLReader
                         X.NamedRanges = NR
 
                     Case "Table"
-                        Dim ExpanedColumnCount As String = SubTree.GetAttribute("ss:ExpandedColumnCount")
-                        Dim ExpanedRowCount As String = SubTree.GetAttribute("ss:ExpandedRowCount")
                         Dim RowPtr As Integer = 0
                         Dim ColPtr As Integer = 0
 
@@ -192,7 +188,7 @@ Public Class NewXMLReader
                         If SubTree.Name = "NamedCell" Then SubTree.Read()
                         C.DataType = SubTree.GetAttribute("ss:Type")
                         If C.DataType <> "" Then SubTree.Read()
-                        C.Value = CType(SubTree.Value, String)
+                        C.Value = SubTree.Value
                     End If
                     RetValue.Add(C)
                 Else
@@ -278,7 +274,7 @@ Public Class NewXMLReader
         End Set
     End Property
 
-    Private Sub DP(ByVal S As String)
+    Private Sub DebugPrint(ByVal S As String)
     End Sub
 
     Private Sub ALTERNATEREADER(ByVal SubTree As XmlReader)
@@ -286,7 +282,7 @@ Public Class NewXMLReader
         While Not (SubTree.EOF Or ct > 10)
             SubTree.Read()
             ct += 1
-            DP(SubTree.NodeType.ToString & ": " & SubTree.Name & ", " & SubTree.Value)
+            DebugPrint(SubTree.NodeType.ToString & ": " & SubTree.Name & ", " & SubTree.Value)
         End While
         Stop
     End Sub

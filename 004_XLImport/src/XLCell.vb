@@ -223,7 +223,7 @@ Public Class XLCell
 
     Public Function isOrphan() As Boolean
         Dim precs As ArrayList = Precedents()
-        If Precedents() Is Nothing OrElse Precedents.Count = 0 Then
+        If precs Is Nothing OrElse precs.Count = 0 Then
             Dim deps As ArrayList = Dependents()
             If deps Is Nothing OrElse deps.Count = 0 Then Return True
         End If

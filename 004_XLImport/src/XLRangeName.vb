@@ -228,7 +228,7 @@ Public Class XLRangeName
     ''' </summary>
     Public Function isOrphan() As Boolean
         Dim P As ArrayList = Me.Precedents
-        If Me.Precedents Is Nothing OrElse Me.Precedents.Count = 0 Then
+        If P Is Nothing OrElse P.Count = 0 Then
             Dim D As ArrayList = Me.Dependents
             If D Is Nothing OrElse D.Count = 0 Then
                 Return True
