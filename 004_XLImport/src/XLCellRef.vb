@@ -92,13 +92,13 @@ Public Class XLCellRef
                 newCell = New XLCellRef(RangeName)
             Else
                 Dim newStartAddress As XLAddress = New XLAddress(StartAddress.Row, StartAddress.RelativeRow, StartAddress.Column, StartAddress.RelativeColumn)
-                Dim newEndddress As XLAddress = New XLAddress(EndAddress.Row, EndAddress.RelativeRow, EndAddress.Column, EndAddress.RelativeColumn)
+                Dim newEndAddress As XLAddress = New XLAddress(EndAddress.Row, EndAddress.RelativeRow, EndAddress.Column, EndAddress.RelativeColumn)
                 ' A whole-row or whole-column ref is not a cell, so it takes the two-address
                 ' constructor. This keeps the explicit end address and leaves isCell False.
                 If isCell Then
                     newCell = New XLCellRef(File, Sheet, newStartAddress)
                 Else
-                    newCell = New XLCellRef(File, Sheet, newStartAddress, newEndddress)
+                    newCell = New XLCellRef(File, Sheet, newStartAddress, newEndAddress)
                 End If
             End If
             newCell.Parent = Parent
@@ -595,27 +595,27 @@ Public Class XLCellRef
     ''' </summary>
     Private Function isRelativeMatch(ByVal CR As XLCellRef, ByVal RowOffset As Integer, ByVal ColumnOffset As Integer) As Boolean
         If TypeOf (Parent) Is XLCell AndAlso TypeOf (CR.Parent) Is XLCell Then
-            Dim Circle As XLCell = Parent
-            Dim DasBoat As XLCell = CR.Parent
+            Dim ParentCell As XLCell = Parent
+            Dim CRParentCell As XLCell = CR.Parent
             If isCell Then
                 If CR.isCell Then
                     ' Step One - Convert Bothj incoming CellRef4 Addresses to Absolute
                     Dim CRrow As Integer = StartAddress.Row
                     ' get the RowOffset to next cell that is on a different row to the reference cell row
                     If Not StartAddress.RelativeRow Then
-                        CRrow = Circle.Address.Row - StartAddress.Row
+                        CRrow = ParentCell.Address.Row - StartAddress.Row
                     End If
                     Dim CRcolumn As Integer = StartAddress.Column
                     If Not StartAddress.RelativeColumn Then
-                        CRcolumn = Circle.Address.Column - StartAddress.Column
+                        CRcolumn = ParentCell.Address.Column - StartAddress.Column
                     End If
                     Dim CR_CRrow As Integer = CR.StartAddress.Row
                     If Not CR.StartAddress.RelativeRow Then
-                        CR_CRrow = DasBoat.Address.Row - CR.StartAddress.Row
+                        CR_CRrow = CRParentCell.Address.Row - CR.StartAddress.Row
                     End If
                     Dim CR_CRcolumn As Integer = CR.StartAddress.Column
                     If Not CR.StartAddress.RelativeColumn Then
-                        CR_CRcolumn = DasBoat.Address.Column - CR.StartAddress.Column
+                        CR_CRcolumn = CRParentCell.Address.Column - CR.StartAddress.Column
                     End If
                     ' Worked example: this parent is at row 10 with absolute row 4, giving 6. CR's
                     ' parent is at row 11 with absolute row 4, giving 7. They match when RowOffset
@@ -633,38 +633,38 @@ Public Class XLCellRef
                 ' get the RowOffset to next cell that is on a different row to the reference cell row
                 Dim CRstartRow As Integer = StartAddress.Row
                 If Not StartAddress.RelativeRow Then
-                    CRstartRow = Circle.Address.Row - StartAddress.Row
+                    CRstartRow = ParentCell.Address.Row - StartAddress.Row
                 End If
                 Dim CRendRow As Integer = EndAddress.Row
                 If Not EndAddress.RelativeRow Then
-                    CRendRow = Circle.Address.Row - EndAddress.Row
+                    CRendRow = ParentCell.Address.Row - EndAddress.Row
                 End If
 
                 Dim CRstartcolumn As Integer = StartAddress.Column
                 If Not StartAddress.RelativeColumn Then
-                    CRstartcolumn = Circle.Address.Column - StartAddress.Column
+                    CRstartcolumn = ParentCell.Address.Column - StartAddress.Column
                 End If
                 Dim CRendcolumn As Integer = EndAddress.Column
                 If Not EndAddress.RelativeColumn Then
-                    CRendcolumn = Circle.Address.Column - EndAddress.Column
+                    CRendcolumn = ParentCell.Address.Column - EndAddress.Column
                 End If
 
                 Dim CR_CRstartRow As Integer = CR.StartAddress.Row
                 If Not CR.StartAddress.RelativeRow Then
-                    CR_CRstartRow = DasBoat.Address.Row - CR.StartAddress.Row
+                    CR_CRstartRow = CRParentCell.Address.Row - CR.StartAddress.Row
                 End If
                 Dim CR_CRendRow As Integer = CR.EndAddress.Row
                 If Not CR.EndAddress.RelativeRow Then
-                    CR_CRendRow = DasBoat.Address.Row - CR.EndAddress.Row
+                    CR_CRendRow = CRParentCell.Address.Row - CR.EndAddress.Row
                 End If
 
                 Dim CR_CRstartcolumn As Integer = CR.StartAddress.Column
                 If Not CR.StartAddress.RelativeColumn Then
-                    CR_CRstartcolumn = DasBoat.Address.Column - CR.StartAddress.Column
+                    CR_CRstartcolumn = CRParentCell.Address.Column - CR.StartAddress.Column
                 End If
                 Dim CR_CRendcolumn As Integer = CR.EndAddress.Column
                 If Not CR.EndAddress.RelativeColumn Then
-                    CR_CRendcolumn = DasBoat.Address.Column - CR.EndAddress.Column
+                    CR_CRendcolumn = CRParentCell.Address.Column - CR.EndAddress.Column
                 End If
 
                 Return CRstartRow = CR_CRstartRow + RowOffset And CRstartcolumn = CR_CRstartcolumn + ColumnOffset And CRendRow = CR_CRendRow + RowOffset And CRendcolumn = CR_CRendcolumn + ColumnOffset
