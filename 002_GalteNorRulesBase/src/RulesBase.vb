@@ -85,12 +85,10 @@ Public Class RulesBase
     ''' <remarks></remarks>
     Public Overrides Function ToString() As String
         Dim I As Integer
-        Dim putx As Object
         Dim lclOut As String = ""
 
         For I = 0 To lclRB.Count - 1
-            putx = lclRB.Item(I)
-            lclOut = lclOut & putx.ToString & ","
+            lclOut = lclOut & lclRB.Item(I).ToString & ","
         Next I
 
         ' This drops the trailing comma. Math.Max keeps the length at zero when there are no
